@@ -168,7 +168,7 @@ Public Class BoatRaceBet
             retryCount += 1
             Try
                 '' Microsoft Edge のインストールバージョンに応じた Driver を自動的にダウンロードし互換性を保つ
-                Dim driverPath As String = New DriverManager().SetUpDriver(New EdgeConfig(), "MatchingBrowser", Architecture.Arm64)
+                Dim driverPath As String = New DriverManager().SetUpDriver(New EdgeConfig(), "MatchingBrowser", Architecture.Auto)
                 Console.WriteLine($"EdgeDriver Path: {driverPath}")
                 Exit Sub
             Catch ex As Exception

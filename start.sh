@@ -1,0 +1,12 @@
+#!/usr/bin/env bash
+# Builds the program and starts it (the test window) under Mono, with the stand-ins from stubs/.
+set -eu
+cd "$(dirname "$0")"
+dotnet build src/BoatRaceCom.vbproj -nologo -v q
+export MONO_IOMAP=all
+for f in stubs/*/env.sh; do [ -e "$f" ] && . "$f"; done
+if [ -n "${DISPLAY:-}" ]; then
+    exec mono src/bin/Debug/net48/BoatRaceCom.exe
+else
+    exec xvfb-run -a -s "-screen 0 1280x1024x24" mono src/bin/Debug/net48/BoatRaceCom.exe
+fi
