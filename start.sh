@@ -4,9 +4,10 @@ set -eu
 cd "$(dirname "$0")"
 dotnet build src/BoatRaceCom.vbproj -nologo -v q
 export MONO_IOMAP=all
+trap 'kill $(jobs -p) 2>/dev/null || true' EXIT
 for f in stubs/*/env.sh; do [ -e "$f" ] && . "$f"; done
 if [ -n "${DISPLAY:-}" ]; then
-    exec mono src/bin/Debug/net48/BoatRaceCom.exe
+    mono src/bin/Debug/net48/BoatRaceCom.exe
 else
-    exec xvfb-run -a -s "-screen 0 1280x1024x24" mono src/bin/Debug/net48/BoatRaceCom.exe
+    xvfb-run -a -s "-screen 0 1280x1024x24" mono src/bin/Debug/net48/BoatRaceCom.exe
 fi

@@ -4,6 +4,7 @@ set -eu
 cd "$(dirname "$0")"
 dotnet build tests/BoatRaceCom.Tests.vbproj -nologo -v q
 export MONO_IOMAP=all
+trap 'kill $(jobs -p) 2>/dev/null || true' EXIT
 for f in stubs/*/env.sh; do [ -e "$f" ] && . "$f"; done
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 log=$(mktemp)
