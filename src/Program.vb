@@ -91,7 +91,7 @@ Module Program
                                  ERR_MAIL_SMTP_SERVER_ACCOUNT_ID,
                                  ERR_MAIL_SMTP_SERVER_ACCOUNT_PWD,
                                  ERR_MAIL_ADD_FROM,
-                                 ERR_MAIL_ADD_FROM,
+                                 ERR_MAIL_ADD_TO,
                                  "BoatRaceComエラー通知",
                                  sb.ToString(),
                                  "")
