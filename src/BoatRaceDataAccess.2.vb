@@ -12,6 +12,8 @@ Partial Public Class BoatRaceDataAccess
 #Region "定数"
 
     Public Const PAGE_ODDS_K As Integer = 64
+    Public Const PAGE_ODDS_3T As Integer = 128
+    Public Const PAGE_ODDS_3F As Integer = 256
 
 #End Region
 

@@ -484,6 +484,56 @@ Partial Public Class BoatRaceDataAccess
 
 #End Region
 
+    '同時実行数の上限と、上げるまでに続ける成功の回数(上げられない間の待機ミリ秒にも使う)
+    Private Const CONCURRENCY_MAX As Integer = 8
+    Private Const CONCURRENCY_STEP_UP_OK As Integer = 20
+    Private Shared ReadOnly _sem As New SemaphoreSlim(CONCURRENCY_MAX, CONCURRENCY_MAX)
+    Private Shared _inFlight As Integer = 0
+    Private Shared _target As Integer = 4
+    Private Shared _okCount As Integer = 0
+    Private Shared ReadOnly _concurrencyLock As New Object
+    Private Shared ReadOnly _rand As New ThreadLocal(Of Random)(Function() New Random(Guid.NewGuid().GetHashCode()))
+    Private Shared ReadOnly _client As New Lazy(Of HttpClient)(Function() New HttpClient())
+
+    ''' <summary>同時実行数が変わったとき(新しい値と理由)</summary>
+    Public Shared Event ConcurrencyChanged As ConcurrencyChangedEventHandler
+
+    '共用の HttpClient
+    Private Shared Function GetClient() As HttpClient
+        Return _client.Value
+    End Function
+
+    '成功が CONCURRENCY_STEP_UP_OK 回続けば同時実行数を1つ上げる
+    Private Shared Sub ConcurrencyOk()
+        Dim now As Integer
+        SyncLock _concurrencyLock
+            _okCount += 1
+            If _okCount < CONCURRENCY_STEP_UP_OK OrElse _target >= CONCURRENCY_MAX Then Return
+            _okCount = 0
+            _target += 1
+            now = _target
+        End SyncLock
+        RaiseEvent ConcurrencyChanged(now, "連続成功")
+    End Sub
+
+    '失敗したら同時実行数を1つ下げる(1まで)
+    Private Shared Sub ConcurrencyNg(pRiyu As String)
+        Dim now As Integer
+        SyncLock _concurrencyLock
+            _okCount = 0
+            If _target <= 1 Then Return
+            _target -= 1
+            now = _target
+        End SyncLock
+        RaiseEvent ConcurrencyChanged(now, pRiyu)
+    End Sub
+
+    '取得が終わったら枠を返す
+    Private Shared Sub ConcurrencyLeave()
+        Interlocked.Decrement(_inFlight)
+        _sem.Release()
+    End Sub
+
     '同時実行数を制御
     Private Shared Async Function ConcurrencyEnterAsync() As Task
         ' Loops until a slot is taken within the current _target. The semaphore is taken first and

@@ -287,7 +287,7 @@ Partial Public Class BoatRaceDataAccess
                     If (pPages And pageCodes(i)) = 0 Then
                         Return Task.FromResult("")
                     End If
-                    Return GetHtmlAsync(urls(i), True)
+                    Return GetHtmlAsync(urls(i))
                 End Function) _
         .ToArray()
 
@@ -306,15 +306,17 @@ Partial Public Class BoatRaceDataAccess
             ' Parsing starts only after every download has finished. Each parser reads the HTML at
             ' its own index.
             Dim parseTasks As New List(Of Task)
-            parseTasks.Add(Task.Run(Sub() Parse_racelist(htmlArr(0), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() Parse_beforeinfo(htmlArr(1), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() Parse_pcexpect(htmlArr(2), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() Parse_raceresult(htmlArr(3), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() Parse_odds_tf(htmlArr(4), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() Parse_odds2tf(htmlArr(5), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() Parse_oddsk(htmlArr(6), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() Parse_odds3t(htmlArr(7), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() Parse_odds3f(htmlArr(8), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeShussohyoHTML(htmlArr(0), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeChokuzen1HTML(htmlArr(1), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeComputerizedPredictionHTML(htmlArr(2), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyeKekkaHTML(htmlArr(3), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeOdds1HTML(htmlArr(4), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeOdds2HTML(htmlArr(4), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeOdds3HTML(htmlArr(5), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeOdds4HTML(htmlArr(5), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeOdds5HTML(htmlArr(6), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeOdds6HTML(htmlArr(7), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeOdds7HTML(htmlArr(8), boatRaceWebInfo)))
 
             'すべてのタスクの終了を待つ
             Await Task.WhenAll(parseTasks)
@@ -363,6 +365,20 @@ Partial Public Class BoatRaceDataAccess
             Dim html = Await GetHtmlAsync(url)
             Dim parser = New AngleSharp.Html.Parser.HtmlParser()
             Dim document = parser.ParseDocument(html)
+
+            'オリジナル展示の表(一周・まわり足・直線の行、1～6号艇の値が順に並ぶ)
+            For Each row As IElement In document.QuerySelectorAll("tr")
+                Dim cells = row.Children
+                If cells.Length < 7 Then Continue For
+                For teiban As Integer = 1 To 6
+                    Dim value As String = cells(teiban).TextContent.Trim()
+                    Select Case cells(0).TextContent.Trim()
+                        Case "一周" : tenjiInfo.shussohyoInfo(teiban).tenjiShukai = value
+                        Case "まわり足", "回り足" : tenjiInfo.shussohyoInfo(teiban).tenjiMawariashi = value
+                        Case "直線" : tenjiInfo.shussohyoInfo(teiban).tenjiChokusen = value
+                    End Select
+                Next
+            Next
 
         Catch tex As TaskCanceledException
             'タイムアウト発生時に例外を補足し、処理を続行

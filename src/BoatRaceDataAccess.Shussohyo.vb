@@ -294,10 +294,10 @@ Partial Public Class BoatRaceDataAccess
                         ptr = ptr + 1
                     End While
 
-                ' This sorts by tenjiStart ascending, then by teiban.
+                ' This sorts by tenjiStartSort ascending, then by teiban.
                 Case 31
                     While ptr <= pEnd
-                        If index2 = pEnd + 1 OrElse (index1 < mid + 1 AndAlso (pData(index1).tenjiStart < pData(index2).tenjiStart OrElse pData(index1).tenjiStart = pData(index2).tenjiStart AndAlso pData(index1).teiban < pData(index2).teiban)) Then
+                        If index2 = pEnd + 1 OrElse (index1 < mid + 1 AndAlso (pData(index1).tenjiStartSort < pData(index2).tenjiStartSort OrElse pData(index1).tenjiStartSort = pData(index2).tenjiStartSort AndAlso pData(index1).teiban < pData(index2).teiban)) Then
                             pTmp(ptr) = pData(index1)
                             index1 = index1 + 1
                         Else

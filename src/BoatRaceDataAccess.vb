@@ -24,8 +24,8 @@ Partial Class BoatRaceDataAccess
 
 #Region "起動時関連処理"
 
-    Private TypeChangeCom As TypeChangeCom
-    Private BoatRaceInfo As BoatRaceInfo
+    Private TypeChangeCom As New TypeChangeCom
+    Private BoatRaceInfo As New BoatRaceInfo
 
     Public Const PAGE_ODDS_TF As Integer = 16
 
