@@ -21,4 +21,6 @@ _port=$(mktemp -u)
 mono $_rs/bin/Debug/net48/RaceSites.exe "${RACESITES_DIR:-tests/data/web}" $_cert/server.pfx $_port &
 for _i in $(seq 100); do [ -s $_port ] && break; sleep 0.1; done
 export https_proxy="http://127.0.0.1:$(cat $_port)"
+# HTTPS to the loopback (other stand-ins) goes direct, not through this proxy
+export no_proxy="${no_proxy:+$no_proxy,}localhost,127.0.0.1"
 rm -f $_port
