@@ -1,6 +1,7 @@
 # Stand-in race data servers (stubs/RaceSites): builds the HTTPS proxy, makes its test CA once in
 # the user's cache, shared by every checkout (Mono trusts it through cert-sync --user, which keeps
-# one CA of that name), starts it on 127.0.0.1 (a free port) serving the folder $RACESITES_DIR (default tests/data/web) and points https_proxy at it.
+# one CA of that name), starts it on 127.0.0.1 (a free port) serving the folder
+# $RACESITES_DIR (default tests/data/web) and points https_proxy at it.
 _rs=stubs/RaceSites
 _out=$(dotnet build $_rs/RaceSites.vbproj -nologo -v q -clp:ErrorsOnly) || { echo "$_out"; false; }
 _cert=${XDG_CACHE_HOME:-$HOME/.cache}/BoatRaceCom/race-sites-cert
