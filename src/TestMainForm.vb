@@ -100,4 +100,28 @@ Public Class TestMainForm
         MessageBox.Show(sb.ToString)
 
     End Sub
+
+    Private Async Sub BtnKibetsu_Click(sender As Object, e As EventArgs) Handles BtnKibetsu.Click
+        '================================
+        'パラメータ設定
+        '================================
+        '期別(YYMM、04:前期 10:後期)
+        Dim kikan As String = "2504"
+
+        '================================
+        'ロジック
+        '================================
+        Try
+            BtnKibetsu.Enabled = False
+            Dim fantecho As BoatRaceDataAccess.FantechoStruct()
+            Using da As New BoatRaceDataAccess
+                fantecho = Await da.GetFantechoAsync(kikan)
+            End Using
+            MessageBox.Show("Count:" & fantecho.Length.ToString())
+        Catch ex As Exception
+            Program.ExceptionProcess(ex)
+        Finally
+            BtnKibetsu.Enabled = True
+        End Try
+    End Sub
 End Class
