@@ -93,19 +93,11 @@ Public Class BoatRaceInfoTests
     <Fact>
     Public Sub BadParameters_ShowErrorBoxAndReturnZero()
         ' このスレッドで表示されたメッセージボックスをテストから閉じ、閉じた数を数える
-        Dim closed = 0
-        Using timer As New Timer With {.Interval = 100}
-            AddHandler timer.Tick,
-                Sub()
-                    For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal AndAlso Not x.InvokeRequired).ToList()
-                        f.Close()
-                        closed += 1
-                    Next
-                End Sub
-            timer.Start()
+        Using closer As New DialogCloser()
             Assert.Equal({"0000", "0000", "0000"}, {"2356", "12:0", "153"}.Select(AddressOf info.GetHassoHHMM))
             Assert.Equal({0, 0, 0, 0}, {info.Get2RFPos(2, 1), info.GetKakuRFPos(3, 3), info.Get3RFPos(1, 3, 2), info.Get3RFPos(2, 2, 5)})
+            Dim closed = closer.Texts.Count
+            Assert.Equal(7, closed)
         End Using
-        Assert.Equal(7, closed)
     End Sub
 End Class

@@ -85,25 +85,20 @@ Public Class LzhTests
         Dim ui As New Thread(
             Sub()
                 Dim form As New TestMainForm()
-                Dim poll As New Windows.Forms.Timer With {.Interval = 100}
-                ' 結果のメッセージボックスを読んで閉じる (Mono の MessageBoxForm の本文は msgbox_text)
-                AddHandler poll.Tick,
-                    Sub()
-                        Dim box As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form)
-                        If box IsNot Nothing Then
-                            shown = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(box))
-                            box.Close()
-                        ElseIf shown IsNot Nothing Then
-                            poll.Stop()
-                            form.Close()
-                        End If
-                    End Sub
-                AddHandler form.Shown,
-                    Sub()
-                        poll.Start()
-                        CType(form.Controls("BtnKibetsu"), Button).PerformClick()
-                    End Sub
-                Application.Run(form)
+                Using closer As New DialogCloser()
+                    ' 結果のメッセージボックスを読んで閉じたら、フォームも閉じる
+                    AddHandler form.Shown,
+                        Sub()
+                            CType(form.Controls("BtnKibetsu"), Button).PerformClick()
+                            Task.Run(Sub()
+                                         Do Until closer.Texts.TryDequeue(shown)
+                                             Thread.Sleep(100)
+                                         Loop
+                                         form.BeginInvoke(New Action(AddressOf form.Close))
+                                     End Sub)
+                        End Sub
+                    Application.Run(form)
+                End Using
             End Sub)
         ui.IsBackground = True
         ui.SetApartmentState(ApartmentState.STA)
