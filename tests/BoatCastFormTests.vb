@@ -34,6 +34,7 @@ Public Class BoatCastFormTests
     Public Sub VideoWindow_ShowsHeader_ThenHandsVideoToBrowser_OneWindowForRepeatedCall(pCall As String, pHeader As String, pUrl As String)
         Dim log As New BrowserLog()
         Dim seen As New List(Of String)
+        Dim repeated As Boolean = False
         Dim afterRepeat As Integer = -1
 
         UiThread.Run(Sub(owner) Hiraku(pCall, owner),
@@ -42,7 +43,8 @@ Public Class BoatCastFormTests
                          For Each f In VideoWindows()
                              seen.Add(f.Text & "|" & f.Visible & "|" & (f.Parent Is owner))
                          Next
-                         If afterRepeat < 0 Then
+                         If Not repeated Then
+                             repeated = True
                              Hiraku(pCall, owner)
                              afterRepeat = VideoWindows().Count
                          End If
@@ -93,24 +95,31 @@ End Class
 
 ''' <summary>
 ''' 専用の UI スレッドで親フォームを出して body を呼び、そのあと 0.5 秒画面を回す。
-''' 出たモーダルの箱(メッセージボックス)は、onBox を呼んでから閉じる。
+''' 出たモーダルの箱(メッセージボックス)ごとに、開いている間に onBox を一度呼び(そこで出た箱も
+''' 同じく扱う)、次の刻みで閉じる。
 ''' </summary>
 Friend NotInheritable Class UiThread
     Public Shared Sub Run(body As Action(Of Form), onBox As Action(Of Form))
         Dim err As Exception = Nothing
         Dim th As New Thread(
             Sub()
+                Dim seen As New HashSet(Of Form)
                 Using owner As New Form With {.ClientSize = New Drawing.Size(900, 700)},
                       timer As New System.Windows.Forms.Timer With {.Interval = 100}
                     AddHandler timer.Tick,
                         Sub()
                             For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
-                                Try
-                                    onBox(owner)
-                                Catch ex As Exception
-                                    err = ex
-                                End Try
-                                box.Close()
+                                If Not seen.Add(box) Then
+                                    box.Close()
+                                    Continue For
+                                End If
+                                owner.BeginInvoke(New Action(Sub()
+                                                                 Try
+                                                                     onBox(owner)
+                                                                 Catch ex As Exception
+                                                                     err = ex
+                                                                 End Try
+                                                             End Sub))
                             Next
                         End Sub
                     Try
