@@ -814,7 +814,7 @@ Public Class BoatRaceBet
                     Try
                         _DriverWait.Until(Function(condition As IWebDriver)
                                               Try
-                                                  typeElement = _Driver.FindElement(By.Id(""))
+                                                  typeElement = _Driver.FindElement(By.Id("betmethod1"))
                                                   If typeElement.Displayed AndAlso typeElement.Enabled Then
                                                       typeElement.Click()
                                                       Return True
