@@ -63,6 +63,43 @@ Public Class TestMainForm
         End Try
     End Sub
 
+    Private Sub BtnNyukin_Click(sender As Object, e As EventArgs) Handles BtnNyukin.Click
+        'ログイン情報(加入者番号、オートログイン時に読み込む場合空でいい)
+        Dim logininfo As New BoatRaceBet.LoginInfoStruct
+        logininfo.kn = ""
+        logininfo.an = ""
+        logininfo.np = ""
+        logininfo.tp = ""
+
+        Try
+            '1,000円を入金する
+            Dim br As New BoatRaceBet("1")
+            br.NyukinShori("TEST", "TEST", logininfo, Me, 1)
+            MessageBox.Show("入金を受け付けました")
+        Catch ex As Exception
+            Program.ExceptionProcess(ex)
+            MessageBox.Show(ex.Message)
+        End Try
+    End Sub
+
+    Private Sub BtnSeisan_Click(sender As Object, e As EventArgs) Handles BtnSeisan.Click
+        'ログイン情報(加入者番号、オートログイン時に読み込む場合空でいい)
+        Dim logininfo As New BoatRaceBet.LoginInfoStruct
+        logininfo.kn = ""
+        logininfo.an = ""
+        logininfo.np = ""
+        logininfo.tp = ""
+
+        Try
+            '精算する(受け付けたことは SeisanShori が知らせる)
+            Dim br As New BoatRaceBet("1")
+            br.SeisanShori("TEST", "TEST", logininfo, Me)
+        Catch ex As Exception
+            Program.ExceptionProcess(ex)
+            MessageBox.Show(ex.Message)
+        End Try
+    End Sub
+
     Private Sub BtnZandaka_Click(sender As Object, e As EventArgs) Handles BtnZandaka.Click
         '================================
         'パラメータ設定
