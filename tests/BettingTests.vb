@@ -117,4 +117,37 @@ Public Class BettingTests
         Assert.Equal(msg, ex.Message)
         Assert.Equal(0, k(1).tohyoFlg)
     End Sub
+
+    <Theory>
+    <InlineData("買目なし", "Ｅ買数")>
+    <InlineData("全部0円", "Ｅ購金")>
+    <InlineData("点数超え", "Ｅ買目数")>
+    <InlineData("金額超え", "Ｅ買目金")>
+    Public Sub TohyoShori_NothingToBuyOrPastGetMaxBet_IsRefusedBeforeTheSite(kind As String, shortMsg As String)
+        Dim k As KaimeCom.KaimeStruct()
+        Select Case kind
+            Case "買目なし" : k = Kaime()
+            Case "全部0円" : k = Kaime(1, "1", 0, 6, "1-2-3", 0)
+            Case "点数超え" : k = Kaime(Enumerable.Range(0, _Bet.GetMaxBetMeisaiSu() + 1).SelectMany(Function(i) New Object() {1, "1", 100}).ToArray())
+            Case Else : k = Kaime(1, "1", _Bet.GetMaxBetKingaku() + 100)
+        End Select
+
+        Dim ex = Assert.Throws(Of BoatRaceBetSkipException)(Sub() _Bet.TohyoShori("TEST", "TEST", "24", "12", k, Account(), 1))
+
+        Assert.Equal(shortMsg, ex.ShortMessage())
+    End Sub
+
+    <Fact>
+    Public Sub DriverInit_LoginCom_DriverEnd_LogInOnTheirOwnSession_AndEndIt()
+        Dim b As BoatRaceBet = Nothing
+        ClosingMessageBoxes(Sub() b = New BoatRaceBet("1"))
+        b.DriverInit()
+        b.LoginCom(Account())
+        ' 同じブラウザでのログインし直し（ジョブのたびにそうする）
+        b.LoginCom(Account())
+
+        b.DriverEnd()
+
+        Assert.ThrowsAny(Of Exception)(Sub() b.LoginCom(Account()))
+    End Sub
 End Class
