@@ -10,6 +10,7 @@ Public Class BettingFixture
     Public Bet As BoatRaceBet
 
     Public Sub New()
+        UiThread.Ensure()
         BettingTests.ClosingMessageBoxes(Sub() Bet = New BoatRaceBet("1"))
     End Sub
 
@@ -47,20 +48,12 @@ Public Class BettingTests
         Return z
     End Function
 
-    ''' <summary>Runs pJob and closes each modal box it shows (a WinForms timer ticks inside its loop); gives their captions</summary>
+    ''' <summary>Runs pJob and closes each modal box it shows; gives their captions</summary>
     Friend Shared Function ClosingMessageBoxes(pJob As Action) As List(Of String)
-        Dim seen As New List(Of String)
-        Using t As New Timer() With {.Interval = 200}
-            AddHandler t.Tick, Sub()
-                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
-                                       seen.Add(f.Text)
-                                       f.Close()
-                                   Next
-                               End Sub
-            t.Start()
+        Using closer As New DialogCloser()
             pJob()
+            Return closer.Captions.ToList()
         End Using
-        Return seen
     End Function
 
     <Fact>

@@ -4,6 +4,10 @@ Imports System.Drawing
 ''' BoatRaceInfo: 名前・マーク・場・グレード・色の対応表、締切からの発走時刻、買い目の位置番号。
 ''' </summary>
 Public Class BoatRaceInfoTests
+    Public Sub New()
+        UiThread.Ensure()
+    End Sub
+
     Private ReadOnly info As New BoatRaceInfo()
 
     Private Shared Function Argb(ParamArray colors() As Color) As Integer()

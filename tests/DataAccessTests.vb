@@ -5,6 +5,10 @@ Imports System.IO
 ''' 代役 (stubs/RaceSites、test.sh が env.sh で起動し https_proxy を向ける) が配る。
 ''' </summary>
 Public Class DataAccessTests
+    Public Sub New()
+        UiThread.Ensure()
+    End Sub
+
     Private Const HD As String = "20250101"
     Private Const TENJI_URL As String = "https://kyoteibiyori.com/race_shusso.php?place_no=01&race_no=1&hiduke=20250101&slider=4"
     Private ReadOnly da As New BoatRaceDataAccess()

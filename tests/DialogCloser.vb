@@ -10,6 +10,8 @@ Public NotInheritable Class DialogCloser
 
     ''' <summary>閉じたメッセージボックスの本文(閉じた順)</summary>
     Public ReadOnly Texts As New ConcurrentQueue(Of String)
+    ''' <summary>閉じたメッセージボックスの見出し(閉じた順)</summary>
+    Public ReadOnly Captions As New ConcurrentQueue(Of String)
     Private ReadOnly _seen As New HashSet(Of Form)
     Private ReadOnly _timer As Threading.Timer
 
@@ -24,6 +26,7 @@ Public NotInheritable Class DialogCloser
                 f.BeginInvoke(New Action(
                     Sub()
                         ' Mono の MessageBoxForm の本文は msgbox_text
+                        Captions.Enqueue(f.Text)
                         Texts.Enqueue(CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f)))
                         f.Close()
                     End Sub))

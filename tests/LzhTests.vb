@@ -8,6 +8,10 @@ Imports System.Threading
 ''' 2場、各2レース。期別 fan2504.lzh は3人、fan2510.lzh は LZH でない (HTML の) 応答。
 ''' </summary>
 Public Class LzhTests
+    Public Sub New()
+        UiThread.Ensure()
+    End Sub
+
     Private Shared ReadOnly WebDir As String =
         Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "data", "web"))
 
@@ -82,28 +86,20 @@ Public Class LzhTests
     <Fact>
     Public Sub BtnKibetsu_ShowsPeriodDataCount()
         Dim shown As String = Nothing
-        Dim ui As New Thread(
-            Sub()
-                Dim form As New TestMainForm()
-                Using closer As New DialogCloser()
-                    ' 結果のメッセージボックスを読んで閉じたら、フォームも閉じる
-                    AddHandler form.Shown,
-                        Sub()
-                            CType(form.Controls("BtnKibetsu"), Button).PerformClick()
-                            Task.Run(Sub()
-                                         Do Until closer.Texts.TryDequeue(shown)
-                                             Thread.Sleep(100)
-                                         Loop
-                                         form.BeginInvoke(New Action(AddressOf form.Close))
-                                     End Sub)
-                        End Sub
-                    Application.Run(form)
-                End Using
-            End Sub)
-        ui.IsBackground = True
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-        Assert.True(ui.Join(60000))
+        Using closer As New DialogCloser()
+            Dim form As TestMainForm = Nothing
+            UiThread.Invoke(Sub()
+                                form = New TestMainForm()
+                                form.Show()
+                                CType(form.Controls("BtnKibetsu"), Button).PerformClick()
+                            End Sub)
+            ' 結果のメッセージボックスを読んで閉じる
+            Dim sw = Stopwatch.StartNew()
+            Do Until closer.Texts.TryDequeue(shown) OrElse sw.Elapsed.TotalSeconds > 60
+                Thread.Sleep(100)
+            Loop
+            UiThread.Invoke(AddressOf form.Close)
+        End Using
 
         Assert.Equal("Count:3", shown)
     End Sub
