@@ -12,17 +12,11 @@ Namespace Kcommon
             _AppID = pAppID
         End Sub
 
-        Public ReadOnly Property LogFilePath As String
-            Get
-                Dim dir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), _AppID)
-                Return Path.Combine(dir, Now.ToString("yyyyMMdd") & ".log")
-            End Get
-        End Property
-
         Public Sub LogFileWrite(pText As String)
-            Dim file As String = LogFilePath
+            Dim dir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), _AppID)
+            Dim file As String = Path.Combine(dir, Now.ToString("yyyyMMdd") & ".log")
             SyncLock GetType(LogCom)
-                Directory.CreateDirectory(Path.GetDirectoryName(file))
+                Directory.CreateDirectory(dir)
                 System.IO.File.AppendAllText(file, Now.ToString("yyyy/MM/dd HH:mm:ss.fff") & " " & pText & Environment.NewLine)
             End SyncLock
         End Sub

@@ -1,5 +1,5 @@
 # Stand-in for the desktop's default browser: builds the xdg-open recorder and puts it first on
-# PATH, and preloads shellexec.so so that Process.Start(url) under Mono hands the address to it.
+# PATH, and preloads libshellexec.so so that Process.Start(url) under Mono hands the address to it.
 # Each address is appended as a line to $XDG_OPEN_LOG (default: xdg-open.log in the temp folder).
 dotnet build stubs/XdgOpen/XdgOpen.vbproj -nologo -v q
 mkdir -p stubs/XdgOpen/bin
