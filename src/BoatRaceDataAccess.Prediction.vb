@@ -170,7 +170,8 @@ Public Sub AnalyzeShussohyoHTML(ByVal pHtmlText As String, ByRef pBoatRaceWebInf
                 .name = wMatch.Groups.Item("name").Value
                 .shibu = wMatch.Groups.Item("shibu").Value
                 .shusshin = wMatch.Groups.Item("shusshin").Value
-                .weight = TypeChangeCom.str2Int(wMatch.Groups.Item("weight").Value)
+                .nenrei = wMatch.Groups.Item("nenrei").Value
+                .weight = TypeChangeCom.str2Dec(wMatch.Groups.Item("weight").Value)
                 .countF = TypeChangeCom.str2Int(wMatch.Groups.Item("fcount").Value)
                 .countL = TypeChangeCom.str2Int(wMatch.Groups.Item("lcount").Value)
                 .averageStart = TypeChangeCom.str2Dec(wMatch.Groups.Item("averageStart").Value)

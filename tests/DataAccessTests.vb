@@ -144,6 +144,7 @@ Public Class DataAccessTests
 
         With info.shussohyoInfo(1)
             Assert.Equal({"東京", "埼玉"}, { .shibu, .shusshin})
+            Assert.Equal("30歳", .nenrei)
             Assert.Equal(52D, .weight)
             Assert.Equal({0, 1}, { .countF, .countL})
             Assert.Equal({0.15D, 7.1D, 55D, 70D, 40.1D, 45.5D}, { .averageStart, .zenkokuShoritsu, .zenkoku2ritsu, .zenkoku3ritsu, .motor2ritsu, .boat3ritsu})
@@ -155,6 +156,7 @@ Public Class DataAccessTests
         End With
         Assert.Equal({"6", "F"}, {info.shussohyoInfo(6).seiseki(1, 1), info.shussohyoInfo(6).seiseki(1, 2)})
         Assert.Equal(1, info.shussohyoInfo(6).countF)
+        Assert.Equal(47.5D, info.shussohyoInfo(6).weight)
         Assert.Equal({"1-3-2", ""}, {info.computerizedPredictionInfo.cp3Rkaime2, info.computerizedPredictionInfo.cp3Rkaime3})
         Assert.Equal(3, info.computerizedPredictionInfo.cpRate)
     End Function

@@ -3,6 +3,7 @@
 #define _GNU_SOURCE
 #include <ctype.h>
 #include <fnmatch.h>
+#include <iconv.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -48,6 +49,28 @@ static const char *stored(LHAFileHeader *h, const char *name, char *buf, size_t 
     for (size_t i = 0; i <= len; i++)
         buf[i] = (char)toupper((unsigned char)name[i]);
     return memmem(h->raw_data, h->raw_data_len, buf, len) != NULL ? buf : name;
+}
+
+/* Names are stored in Shift-JIS, which Windows writes under its Japanese names: this side's names
+ * are UTF-8. Plain ASCII names are kept as they are (in Shift-JIS 0x5C would read as a yen sign). */
+static const char *utf8(const char *name, char *buf, size_t size)
+{
+    const char *p = name;
+    while (*p && (unsigned char)*p < 0x80)
+        p++;
+    if (!*p)
+        return name;
+    iconv_t cd = iconv_open("UTF-8", "CP932");
+    if (cd == (iconv_t)-1)
+        return name;
+    char *in = (char *)name, *out = buf;
+    size_t inleft = strlen(name), outleft = size - 1;
+    size_t rc = iconv(cd, &in, &inleft, &out, &outleft);
+    iconv_close(cd);
+    if (rc == (size_t)-1)
+        return name;
+    *out = 0;
+    return buf;
 }
 
 unsigned short UnlhaGetVersion(void)
@@ -119,22 +142,23 @@ static int extract(const char *archive, const char *dir, char **patterns, int np
     LHAFileHeader *h;
     while ((h = lha_reader_next_file(reader)) != NULL) {
         files++;
-        char target[4096], name[1024];
-        snprintf(target, sizeof target, "%s/%s", dir, h->path ? h->path : "");
+        char target[4096], name[1024], path[4096], file[1024];
+        snprintf(target, sizeof target, "%s/%s", dir, h->path ? utf8(h->path, path, sizeof path) : "");
         if (h->filename == NULL) {  /* a directory entry */
             make_dirs(target);
             continue;
         }
+        const char *stored_name = utf8(stored(h, h->filename, name, sizeof name), file, sizeof file);
         int wanted = npatterns == 0;
         for (int i = 0; i < npatterns && !wanted; i++)
-            wanted = fnmatch(patterns[i], h->filename, FNM_CASEFOLD) == 0;
+            wanted = fnmatch(patterns[i], stored_name, FNM_CASEFOLD) == 0;
         if (!wanted)
             continue;
         make_dirs(target);
         size_t len = strlen(target);
         snprintf(target + len, sizeof target - len, "%s%s",
                  len > 0 && target[len - 1] == '/' ? "" : "/",
-                 stored(h, h->filename, name, sizeof name));
+                 stored_name);
         if (!lha_reader_extract(reader, target, NULL, NULL))
             rc = ERR_EXTRACT;
     }
