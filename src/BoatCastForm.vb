@@ -590,6 +590,8 @@ Public Class BoatCastForm
             ' WebView2 ランタイムが無ければ入手を案内し、今回はブラウザで開く
             _EnvTask = Nothing
             ' _EnvTask is reset so that a frame opened after installing the runtime tries again.
+            ' A frame closed while the browser was starting has no owner left for the message.
+            If IsDisposed Then Return
             MessageBox.Show(Me, "映像の表示には Microsoft Edge WebView2 ランタイムが必要です。" & vbCrLf &
                             "Microsoft のサイトからインストールしてください。" & vbCrLf & vbCrLf &
                             "今回はブラウザで開きます。",
@@ -601,6 +603,7 @@ Public Class BoatCastForm
         Catch ex As Exception
             ' 環境の作成に失敗した場合も次回作り直せるよう Nothing に戻す
             _EnvTask = Nothing
+            If IsDisposed Then Return
             MessageBox.Show(Me, "映像を表示できませんでした。ブラウザで開きます。" & vbCrLf & vbCrLf & ex.Message,
                             Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             BrowserOpen(_Shurui, _Kaisaibi, _KaijyoNo, _RaceNo)
