@@ -446,7 +446,6 @@ Public Class BoatRaceBet
             ' Web投票案内のOKボタンをクリック
             _DriverWait.Until(Function(condition As IWebDriver)
                                   Try
-                                      Dim errorFormElement As IWebElement = _Driver.FindElement(By.Id("newsoverviewdispCloseButton"))
                                       _Driver.FindElement(By.Id("newsoverviewdispCloseButton")).Click()
                                       Return True
                                   Catch ex As StaleElementReferenceException
@@ -487,9 +486,7 @@ Public Class BoatRaceBet
 
     Public Function GetVersion() As String
         Dim assembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-        Dim version As Version = assembly.GetName().Version
-
-        Return version.ToString()
+        Return assembly.GetName().Version.ToString()
     End Function
 
     Public Function GetMinorRevision() As String
@@ -644,7 +641,7 @@ Public Class BoatRaceBet
                 Dim soNum As Integer
                 Dim soKin As Integer
                 Dim tmpKin As Integer
-                Dim vFrom As Integer
+                Dim sentakuKachishiki As Integer
                 Dim betbtnFrom As String
                 Dim betbtnTo As String
                 Dim betbtnTo2 As String
@@ -763,21 +760,21 @@ Public Class BoatRaceBet
                 prb.Refresh()
 
                 tryCount = 0
-                Dim jyoNoElement As IWebElement = Nothing
+                Dim raceNoElement As IWebElement = Nothing
                 Do
                     Try
                         _DriverWait.Until(Function(condition As IWebDriver)
                                               Try
-                                                  jyoNoElement = _Driver.FindElement(By.Id("selRaceNo" & pRaceNo))
-                                                  If jyoNoElement.Displayed AndAlso jyoNoElement.Enabled Then
-                                                      If InStr(jyoNoElement.GetAttribute("Class"), "end") <> 0 Then
+                                                  raceNoElement = _Driver.FindElement(By.Id("selRaceNo" & pRaceNo))
+                                                  If raceNoElement.Displayed AndAlso raceNoElement.Enabled Then
+                                                      If InStr(raceNoElement.GetAttribute("Class"), "end") <> 0 Then
                                                           errMsg = "該当のレース、舟券の販売が行われていません。"
                                                           Throw New BoatRaceBetSkipException("締切E", errMsg)
                                                       End If
                                                       If OverlayAri() Then
                                                           Return False
                                                       End If
-                                                      jyoNoElement.Click()
+                                                      raceNoElement.Click()
                                                       Return True
                                                   End If
                                                   Return False
@@ -880,7 +877,7 @@ Public Class BoatRaceBet
                 prb.Refresh()
 
                 soKin = 0
-                vFrom = 0
+                sentakuKachishiki = 0
                 betbtnFrom = ""
                 betbtnTo = ""
                 betbtnTo2 = ""
@@ -889,7 +886,7 @@ Public Class BoatRaceBet
                 prb2.Refresh()
 
                 For i = 1 To UBound(pKaime)
-                    Dim kaijyoFrom As Integer = pKaime(i).kachishiki
+                    Dim kachishiki As Integer = pKaime(i).kachishiki
                     tmpKin = pKaime(i).konyuKin
                     If tmpKin <= 0 Then
                         prb2.Value = i
@@ -899,11 +896,11 @@ Public Class BoatRaceBet
 
                     soKin += tmpKin
 
-                    If vFrom <> kaijyoFrom Then
+                    If sentakuKachishiki <> kachishiki Then
                         '勝式を選択
                         _DriverWait.Until(Function(condition As IWebDriver)
                                               Try
-                                                  kachishikiElement = _Driver.FindElement(By.Id("betkati" & kaijyoFrom.ToString()))
+                                                  kachishikiElement = _Driver.FindElement(By.Id("betkati" & kachishiki.ToString()))
                                                   If kachishikiElement.Displayed AndAlso kachishikiElement.Enabled Then
                                                       kachishikiElement.Click()
                                                       Return True
@@ -915,7 +912,7 @@ Public Class BoatRaceBet
                                                   Return False
                                               End Try
                                           End Function)
-                        vFrom = pKaime(i).kachishiki
+                        sentakuKachishiki = pKaime(i).kachishiki
                         '画面更新待ち
                         _DriverWait.Until(Function(d) CType(d, IJavaScriptExecutor).ExecuteScript("return document.readyState").Equals("complete"))
                     End If
@@ -1265,10 +1262,10 @@ Public Class BoatRaceBet
                 WaitTime(1.0)
 
                 tryCount = 0
-                Dim TohyoShori_10_2 As Integer = 0  '結果の画面がまだ出ていない場合 1
-                Dim TohyoShori_11_2 As Integer = 0  'エラーの文言も出ていない場合 1
+                Dim kekkaMiHyoji As Integer = 0  '結果の画面がまだ出ていない場合 1
+                Dim errorMiHyoji As Integer = 0  'エラーの文言も出ていない場合 1
                 Do
-                    TohyoShori_10_2 = 0
+                    kekkaMiHyoji = 0
 
                     Try
                         _DriverWait.Until(Function(condition As IWebDriver)
@@ -1302,10 +1299,10 @@ Public Class BoatRaceBet
                                               Catch ex As BoatRaceBetSkipException
                                                   Throw
                                               Catch ex As StaleElementReferenceException
-                                                  TohyoShori_10_2 = 1
+                                                  kekkaMiHyoji = 1
                                                   Return True
                                               Catch ex As NoSuchElementException
-                                                  TohyoShori_10_2 = 1
+                                                  kekkaMiHyoji = 1
                                                   Return True
                                               End Try
                                           End Function)
@@ -1314,8 +1311,8 @@ Public Class BoatRaceBet
                     Catch ex As Exception
                         Throw
                     End Try
-                    If TohyoShori_10_2 = 1 Then
-                        TohyoShori_11_2 = 0
+                    If kekkaMiHyoji = 1 Then
+                        errorMiHyoji = 0
                         Try
                             _DriverWait.Until(Function(condition As IWebDriver)
                                                   Try
@@ -1327,10 +1324,10 @@ Public Class BoatRaceBet
                                                   Catch ex As BoatRaceBetSkipException
                                                       Throw
                                                   Catch ex As StaleElementReferenceException
-                                                      TohyoShori_11_2 = 1
+                                                      errorMiHyoji = 1
                                                       Return True
                                                   Catch ex As NoSuchElementException
-                                                      TohyoShori_11_2 = 1
+                                                      errorMiHyoji = 1
                                                       Return True
                                                   End Try
                                               End Function)
@@ -1339,7 +1336,7 @@ Public Class BoatRaceBet
                         Catch ex As Exception
                             Throw
                         End Try
-                        If TohyoShori_11_2 = 1 Then
+                        If errorMiHyoji = 1 Then
                             If tryCount < 5 Then
                                 tryCount += 1
                                 LgSaishi("投票の受付確認", tryCount, "結果の画面がまだ出ない")
@@ -1612,12 +1609,12 @@ Public Class BoatRaceBet
 
                 WaitTime(1.0)
 
-                Dim NyukinShori_5_2 As Integer = 0  '受付の文言がまだ出ていない場合 1
-                Dim NyukinShori_6_2 As Integer = 0  'エラーの文言も出ていない場合 1
+                Dim uketsukeMiHyoji As Integer = 0  '受付の文言がまだ出ていない場合 1
+                Dim errorMiHyoji As Integer = 0  'エラーの文言も出ていない場合 1
 
                 Dim tryCount As Integer = 0
                 Do
-                    NyukinShori_5_2 = 0
+                    uketsukeMiHyoji = 0
 
                     Try
                         _DriverWait.Until(Function(condition As IWebDriver)
@@ -1625,24 +1622,24 @@ Public Class BoatRaceBet
                                                   paymentElement = _Driver.FindElement(By.Id("payment"))
                                                   If paymentElement.Displayed AndAlso paymentElement.Enabled Then
                                                       If InStr(paymentElement.Text, "受け付けました") = 0 Then
-                                                          NyukinShori_5_2 = 1
+                                                          uketsukeMiHyoji = 1
                                                       End If
                                                       Return True
                                                   End If
                                                   Return False
                                               Catch ex As StaleElementReferenceException
-                                                  NyukinShori_5_2 = 1
+                                                  uketsukeMiHyoji = 1
                                                   Return True
                                               Catch ex As NoSuchElementException
-                                                  NyukinShori_5_2 = 1
+                                                  uketsukeMiHyoji = 1
                                                   Return True
                                               End Try
                                           End Function)
                     Catch ex As Exception
                         Throw
                     End Try
-                    If NyukinShori_5_2 = 1 Then
-                        NyukinShori_6_2 = 0
+                    If uketsukeMiHyoji = 1 Then
+                        errorMiHyoji = 0
                         Try
                             _DriverWait.Until(Function(condition As IWebDriver)
                                                   Try
@@ -1652,10 +1649,10 @@ Public Class BoatRaceBet
                                                       End If
                                                       Return False
                                                   Catch ex As StaleElementReferenceException
-                                                      NyukinShori_6_2 = 1
+                                                      errorMiHyoji = 1
                                                       Return True
                                                   Catch ex As NoSuchElementException
-                                                      NyukinShori_6_2 = 1
+                                                      errorMiHyoji = 1
                                                       Return True
                                                   Catch ex As Exception
                                                       Throw
@@ -1664,7 +1661,7 @@ Public Class BoatRaceBet
                         Catch ex As Exception
                             Throw
                         End Try
-                        If NyukinShori_6_2 = 1 Then
+                        If errorMiHyoji = 1 Then
                             If tryCount < 5 Then
                                 tryCount += 1
                                 LgSaishi("入金の受付確認", tryCount, "受付の文言がまだ出ない")
@@ -1881,10 +1878,10 @@ Public Class BoatRaceBet
                 WaitTime(1.0)
 
                 tryCount = 0
-                Dim SeisanShori_8_2 As Integer = 0  '受付の文言がまだ出ていない場合 1
-                Dim SeisanShori_9_2 As Integer = 0  'エラーの文言も出ていない場合 1
+                Dim uketsukeMiHyoji As Integer = 0  '受付の文言がまだ出ていない場合 1
+                Dim errorMiHyoji As Integer = 0  'エラーの文言も出ていない場合 1
                 Do
-                    SeisanShori_8_2 = 0
+                    uketsukeMiHyoji = 0
 
                     Try
                         _DriverWait.Until(Function(condition As IWebDriver)
@@ -1894,24 +1891,24 @@ Public Class BoatRaceBet
                                                       If InStr(paymentElement.Text, "受け付けました") <> 0 Then
                                                           TopMostBox.Show("精算を受け付けました", "メッセージ", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                                       Else
-                                                          SeisanShori_8_2 = 1
+                                                          uketsukeMiHyoji = 1
                                                       End If
                                                       Return True
                                                   End If
                                                   Return False
                                               Catch ex As StaleElementReferenceException
-                                                  SeisanShori_8_2 = 1
+                                                  uketsukeMiHyoji = 1
                                                   Return True
                                               Catch ex As NoSuchElementException
-                                                  SeisanShori_8_2 = 1
+                                                  uketsukeMiHyoji = 1
                                                   Return True
                                               End Try
                                           End Function)
                     Catch ex As Exception
                         Throw
                     End Try
-                    If SeisanShori_8_2 = 1 Then
-                        SeisanShori_9_2 = 0
+                    If uketsukeMiHyoji = 1 Then
+                        errorMiHyoji = 0
                         Try
                             _DriverWait.Until(Function(condition As IWebDriver)
                                                   Try
@@ -1921,10 +1918,10 @@ Public Class BoatRaceBet
                                                       End If
                                                       Return False
                                                   Catch ex As StaleElementReferenceException
-                                                      SeisanShori_9_2 = 1
+                                                      errorMiHyoji = 1
                                                       Return True
                                                   Catch ex As NoSuchElementException
-                                                      SeisanShori_9_2 = 1
+                                                      errorMiHyoji = 1
                                                       Return True
                                                   Catch ex As Exception
                                                       Throw
@@ -1933,7 +1930,7 @@ Public Class BoatRaceBet
                         Catch ex As Exception
                             Throw
                         End Try
-                        If SeisanShori_9_2 = 1 Then
+                        If errorMiHyoji = 1 Then
                             If tryCount < 5 Then
                                 tryCount += 1
                                 LgSaishi("精算の受付確認", tryCount, "受付の文言がまだ出ない")
@@ -2106,9 +2103,9 @@ Public Class BoatRaceBet
                 prb.Refresh()
 
                 resStr = resStr.Replace(vbCr, "").Replace(vbLf, "").Replace("\", "").Replace(",", "").Replace("  ", "") 'カンマは取り除く
-                Dim rArray As New System.Text.StringBuilder("") '文字列リテラルの連結による検索文字列の作成
-                rArray.Clear()
-                rArray _
+                Dim pattern As New System.Text.StringBuilder("") '文字列リテラルの連結による検索文字列の作成
+                pattern.Clear()
+                pattern _
                         .Append("<div class=\x22balanceList\x22>").Append("<table cellspacing=\x220\x22 cellpadding=\x220\x22>").Append("<tbody>") _
                         .Append("<tr>").Append("<th scope=\x22col\x22>初期購入限度金額</th>").Append("<td scope=\x22col\x22>(?<shokiKonyuGendo>.*?)円</td>").Append("</tr>") _
                         .Append("<tr>").Append("<th class=\x22col1\x22>本日購入金額</th>").Append("<td class=\x22col3\x22>(?<konyuKin>.*?)円</td>").Append("</tr>") _
@@ -2118,7 +2115,7 @@ Public Class BoatRaceBet
                         .Append("<tr class=\x22red\x22>").Append("<th class=\x22col1\x22>購入可能金額</th>").Append("<td class=\x22col3\x22>(?<konyuKanoKin>.*?)円</td>").Append("</tr>") _
                         .Append("</tbody>").Append("</table>").Append("</div>")
 
-                Dim regObj As New System.Text.RegularExpressions.Regex(rArray.ToString, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                Dim regObj As New System.Text.RegularExpressions.Regex(pattern.ToString, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 Dim mcObj As System.Text.RegularExpressions.Match = regObj.Match(resStr)
                 If mcObj.Success = True Then
                     'エラーなし
@@ -2166,9 +2163,9 @@ Public Class BoatRaceBet
     Private Function OverlayAri() As Boolean
 
         Try
-            Dim JSWeb_over As ReadOnlyCollection(Of IWebElement) = _Driver.FindElements(By.Id("overlay"))
-            For Each jsCHK As IWebElement In JSWeb_over
-                If jsCHK.Displayed = True Then
+            Dim overlayElements As ReadOnlyCollection(Of IWebElement) = _Driver.FindElements(By.Id("overlay"))
+            For Each overlayElement As IWebElement In overlayElements
+                If overlayElement.Displayed = True Then
                     Return True
                 End If
             Next
@@ -2299,30 +2296,30 @@ Public Class BoatRaceBet
             z.Append(If(pAutoFlg = 1, "自動", "手動"))
             Dim zenbu As Integer = 0
             Dim katteru As Integer = 0
-            Dim kitingaku As Integer = 0
-            Dim meisho As New System.Text.StringBuilder()
+            Dim gokeiKin As Integer = 0
+            Dim meisai As New System.Text.StringBuilder()
             If pKaime IsNot Nothing Then
                 zenbu = UBound(pKaime)
                 For i As Integer = 1 To UBound(pKaime)
                     If pKaime(i).konyuKin > 0 Then
                         katteru += 1
-                        kitingaku += pKaime(i).konyuKin
+                        gokeiKin += pKaime(i).konyuKin
                         If katteru <= 10 Then
-                            meisho.Append(" ").Append(LgShikiMei(pKaime(i).kachishiki)).Append(" ").Append(If(pKaime(i).kaime, "")) _
+                            meisai.Append(" ").Append(LgShikiMei(pKaime(i).kachishiki)).Append(" ").Append(If(pKaime(i).kaime, "")) _
                                 .Append("/").Append(pKaime(i).konyuKin.ToString("#,0")).Append("円")
                         End If
                     End If
                 Next
             End If
             _LgKaimeSu = katteru
-            _LgKaimeKin = kitingaku
-            z.Append(" 買目").Append(katteru).Append("点 合計").Append(kitingaku.ToString("#,0")).Append("円")
+            _LgKaimeKin = gokeiKin
+            z.Append(" 買目").Append(katteru).Append("点 合計").Append(gokeiKin.ToString("#,0")).Append("円")
 
             If zenbu - katteru > 0 Then
                 z.Append("（0円の").Append(zenbu - katteru).Append("点は除く）")
             End If
 
-            z.Append(" ").Append(meisho.ToString().Trim())
+            z.Append(" ").Append(meisai.ToString().Trim())
             If katteru > 10 Then
                 z.Append(" …ほか").Append(katteru - 10).Append("点")
             End If
@@ -2335,14 +2332,14 @@ Public Class BoatRaceBet
     Private Sub LgTohyoSeiko(pKaime As KaimeCom.KaimeStruct())
         Try
             Dim katteru As Integer = 0
-            Dim kitingaku As Integer = 0
+            Dim gokeiKin As Integer = 0
             For i As Integer = 1 To UBound(pKaime)
                 If pKaime(i).tohyoFlg = 1 Then
                     katteru += 1
-                    kitingaku += pKaime(i).konyuKin
+                    gokeiKin += pKaime(i).konyuKin
                 End If
             Next
-            Dim l As String = If(katteru = _LgKaimeSu, "成功", "一部成功") & " 買えた" & katteru.ToString() & "/" & _LgKaimeSu.ToString() & "点 " & kitingaku.ToString("#,0") & "円"
+            Dim l As String = If(katteru = _LgKaimeSu, "成功", "一部成功") & " 買えた" & katteru.ToString() & "/" & _LgKaimeSu.ToString() & "点 " & gokeiKin.ToString("#,0") & "円"
             LgKekka(l)
         Catch
         End Try
@@ -2357,20 +2354,20 @@ Public Class BoatRaceBet
 
     Private Function LgTejunMei(pNo As Integer) As String
         Try
-            Dim bb As String()
+            Dim tejunMei As String()
             Select Case _LgShurui
                 Case "投票"
-                    bb = LG_TEJUN_TOHYO
+                    tejunMei = LG_TEJUN_TOHYO
                 Case "入金"
-                    bb = LG_TEJUN_NYUKIN
+                    tejunMei = LG_TEJUN_NYUKIN
                 Case "精算"
-                    bb = LG_TEJUN_SEISAN
+                    tejunMei = LG_TEJUN_SEISAN
                 Case "照会"
-                    bb = LG_TEJUN_ZANDAKA
+                    tejunMei = LG_TEJUN_ZANDAKA
                 Case Else
                     Return ""
             End Select
-            If pNo >= 0 AndAlso pNo < bb.Length Then Return bb(pNo)
+            If pNo >= 0 AndAlso pNo < tejunMei.Length Then Return tejunMei(pNo)
         Catch
         End Try
         Return ""
@@ -2378,9 +2375,9 @@ Public Class BoatRaceBet
 
     Private Function LgBaMei(pKaijyoNo As String) As String
         Try
-            Dim bbn As Integer = CInt(Val(pKaijyoNo))
-            If bbn >= 1 AndAlso bbn < LG_BA_MEI.Length Then
-                Return LG_BA_MEI(bbn) & "(" & bbn.ToString("00") & ")"
+            Dim kaijyoNo As Integer = CInt(Val(pKaijyoNo))
+            If kaijyoNo >= 1 AndAlso kaijyoNo < LG_BA_MEI.Length Then
+                Return LG_BA_MEI(kaijyoNo) & "(" & kaijyoNo.ToString("00") & ")"
             End If
         Catch
         End Try
