@@ -67,7 +67,7 @@ Public NotInheritable Class BrowserFetch
     ''' </summary>
     Private Shared ReadOnly _Gate As New SemaphoreSlim(DOUJI, DOUJI)
     '''<summary>送出時刻の予約を排他制御するロック。</summary>
-    Private Shared ReadOnly _MattsuLock As New Object
+    Private Shared ReadOnly _MatsuLock As New Object
     '''<summary>次に送出してよい時刻(Ticks)。</summary>
     Private Shared _TsugiTicks As Long = 0
 
@@ -365,7 +365,7 @@ Public NotInheritable Class BrowserFetch
             ' slot.
             Await _Gate.WaitAsync().ConfigureAwait(False)
             Try
-                Await Mattsu().ConfigureAwait(False)
+                Await Matsu().ConfigureAwait(False)
                 ' Checked again because another request may have recorded a 429 while this one
                 ' waited for its turn.
                 If IsRateLimited(pUrl) Then Return "429 "
@@ -383,19 +383,18 @@ Public NotInheritable Class BrowserFetch
     End Function
 
     ''' <summary>送出の間隔を KANKAKU_MS 以上に保つよう、次の送出時刻を予約して必要な時間だけ待つ。</summary>
-    Private Shared Async Function Mattsu() As Task
-        Dim n As Integer
-        SyncLock _MattsuLock
-            Dim k As Long = DateTime.UtcNow.Ticks
-            Dim q As Long = Math.Max(k,
-                                     _TsugiTicks)
-            _TsugiTicks = q + TimeSpan.FromMilliseconds(KANKAKU_MS).Ticks
+    Private Shared Async Function Matsu() As Task
+        Dim waitMs As Integer
+        SyncLock _MatsuLock
+            Dim nowTicks As Long = DateTime.UtcNow.Ticks
+            Dim slotTicks As Long = Math.Max(nowTicks, _TsugiTicks)
+            _TsugiTicks = slotTicks + TimeSpan.FromMilliseconds(KANKAKU_MS).Ticks
             ' Each caller books the next slot under the lock. For example, if the next slot is
             ' 100 ms ahead, this caller waits 100 ms and the slot after it moves to 250 ms
             ' ahead.
-            n = CInt((q - k) \ TimeSpan.TicksPerMillisecond)
+            waitMs = CInt((slotTicks - nowTicks) \ TimeSpan.TicksPerMillisecond)
         End SyncLock
-        If n > 0 Then Await Task.Delay(n).ConfigureAwait(False)
+        If waitMs > 0 Then Await Task.Delay(waitMs).ConfigureAwait(False)
     End Function
 
     '''<summary>
