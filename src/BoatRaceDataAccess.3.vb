@@ -12,7 +12,7 @@ Partial Public Class BoatRaceDataAccess
     ''' Parses one race result page into pBoatRaceWebInfo. Each field is written only when its part
     ''' of the page matches. Anything that does not match keeps the value it had on entry.
     ''' </summary>
-    Private Sub AnalyeKekkaHTML(ByVal pHtmlText As String, ByRef pBoatRaceWebInfo As BoatRaceWebInfoStruct)
+    Private Sub AnalyzeKekkaHTML(ByVal pHtmlText As String, ByRef pBoatRaceWebInfo As BoatRaceWebInfoStruct)
         Try
 
             ''レース中止の場合は処理しない
@@ -204,27 +204,27 @@ Partial Public Class BoatRaceDataAccess
                 Dim matchStart As MatchCollection = regStart.Matches(pHtmlText)
 
                 ' Counts matches from 1. The first row found is course 1.
-                Dim m_index As Integer = 0
+                Dim course As Integer = 0
 
                 For Each match_Start As Match In matchStart
-                    m_index += 1
+                    course += 1
                     teiban = match_Start.Groups("kekkaShinnyuTeiban").Value
 
                     Select Case teiban
                         Case "1"
                             ' The course is recorded per boat number. For example, if boat 3's row
                             ' comes first, kekkaShinnyuTeiban3 becomes "1".
-                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban1 = m_index.ToString()
+                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban1 = course.ToString()
                         Case "2"
-                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban2 = m_index.ToString()
+                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban2 = course.ToString()
                         Case "3"
-                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban3 = m_index.ToString()
+                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban3 = course.ToString()
                         Case "4"
-                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban4 = m_index.ToString()
+                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban4 = course.ToString()
                         Case "5"
-                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban5 = m_index.ToString()
+                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban5 = course.ToString()
                         Case "6"
-                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban6 = m_index.ToString()
+                            pBoatRaceWebInfo.kekkaInfo.kekkaShinnyuTeiban6 = course.ToString()
                     End Select
 
                     ' The group only accepts a single digit from 1 to 6, so this is always true
@@ -232,7 +232,7 @@ Partial Public Class BoatRaceDataAccess
                     ' array must reach index 6.
                     If IsNumeric(teiban) = True Then
                         '艇番別着順情報をセット
-                        pBoatRaceWebInfo.shussohyoInfo(CInt(teiban)).kekkaShinnyu = m_index.ToString()
+                        pBoatRaceWebInfo.shussohyoInfo(CInt(teiban)).kekkaShinnyu = course.ToString()
                         pBoatRaceWebInfo.shussohyoInfo(CInt(teiban)).kekkaStart = match_Start.Groups("kekkaStart").Value
                         ' &nbsp; is not whitespace to the regex, so it can be captured as the
                         ' winning-move token. Removing it leaves an empty winning move instead of
@@ -432,7 +432,7 @@ Partial Public Class BoatRaceDataAccess
             Dim reg_Kekka2 = New Regex(re_Kekka2.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim match_Kekka2 As Match = reg_Kekka2.Match(pHtmlText)
 
-            Dim zettsu As String = ""
+            Dim kumibanCell As String = ""
             Dim kumiban As String = ""
             Dim haraimodoshi As String = ""
             Dim ninkii As String = ""
@@ -442,17 +442,17 @@ Partial Public Class BoatRaceDataAccess
             ' matched separately.
             If match_Kekka2.Success Then
 
-                Dim r_Henkan As New StringBuilder()
+                Dim reKumiban As New StringBuilder()
 
                 '払戻金をセット
 
                 '３連単 払戻金
                 For row_no As Integer = 1 To 2
-                    zettsu = match_Kekka2.Groups("kekka6Kumiban" & row_no.ToString()).Value
+                    kumibanCell = match_Kekka2.Groups("kekka6Kumiban" & row_no.ToString()).Value
                     ' Blank rows hold only &nbsp;. After it is removed, Trim finds them empty and
                     ' the row is skipped, so its fields keep their values from entry.
-                    zettsu = zettsu.Replace("&nbsp;", "")
-                    If (zettsu.Trim() <> "") Then
+                    kumibanCell = kumibanCell.Replace("&nbsp;", "")
+                    If (kumibanCell.Trim() <> "") Then
 
                         ' Payout text is stripped of &nbsp;, the yen entity and commas. For
                         ' example, "&yen;1,230" becomes "1230".
@@ -462,7 +462,7 @@ Partial Public Class BoatRaceDataAccess
                         ' 不成立 and 特払 rows keep the payout, store the word itself as the
                         ' combination, set popularity to "", and raise the bet type's flag. The
                         ' flags are set to 1 here and never reset.
-                        If zettsu.Trim() = "不成立" Then
+                        If kumibanCell.Trim() = "不成立" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka6Fuseiritsu = 1
 
                             Select Case row_no
@@ -476,7 +476,7 @@ Partial Public Class BoatRaceDataAccess
                                     pBoatRaceWebInfo.kekkaInfo.kekka6Kumiban2Ninkii = ""
                             End Select
 
-                        ElseIf zettsu.Trim() = "特払" Then
+                        ElseIf kumibanCell.Trim() = "特払" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka6Tokubarai = 1
 
                             Select Case row_no
@@ -494,15 +494,15 @@ Partial Public Class BoatRaceDataAccess
 
                             ' The combination builder is cleared before each use, because the same
                             ' StringBuilder serves every bet type.
-                            r_Henkan.Clear()
-                            r_Henkan.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
-                            r_Henkan.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
-                            r_Henkan.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>-</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>-</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban3>[1-6])</span>[\s\t]*?")
-                            r_Henkan.Append("</div>[\s\t]*?")
-                            r_Henkan.Append("</div>")
+                            reKumiban.Clear()
+                            reKumiban.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
+                            reKumiban.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
+                            reKumiban.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>-</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>-</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban3>[1-6])</span>[\s\t]*?")
+                            reKumiban.Append("</div>[\s\t]*?")
+                            reKumiban.Append("</div>")
 
-                            Dim reg_kumiban = New Regex(r_Henkan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                            Dim match_kumiban As Match = reg_kumiban.Match(zettsu)
+                            Dim reg_kumiban = New Regex(reKumiban.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                            Dim match_kumiban As Match = reg_kumiban.Match(kumibanCell)
 
                             If match_kumiban.Success Then
                                 ' Ordered bets join boat numbers with "-". For example, boats 1, 3
@@ -543,14 +543,14 @@ Partial Public Class BoatRaceDataAccess
 
                 '３連複 払戻金
                 For row_no As Integer = 1 To 2
-                    zettsu = match_Kekka2.Groups("kekka7Kumiban" & row_no.ToString()).Value
-                    zettsu = zettsu.Replace("&nbsp;", "")
-                    If (zettsu.Trim() <> "") Then
+                    kumibanCell = match_Kekka2.Groups("kekka7Kumiban" & row_no.ToString()).Value
+                    kumibanCell = kumibanCell.Replace("&nbsp;", "")
+                    If (kumibanCell.Trim() <> "") Then
 
                         haraimodoshi = match_Kekka2.Groups("kekka7Kumiban" & row_no.ToString() & "Haraimodoshi").Value.Replace("&nbsp;", "").Replace("&yen;", "").Replace(",", "")
                         ninkii = match_Kekka2.Groups("kekka7Kumiban" & row_no.ToString() & "Ninkii").Value.Replace("&nbsp;", "")
 
-                        If zettsu.Trim() = "不成立" Then
+                        If kumibanCell.Trim() = "不成立" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka7Fuseiritsu = 1
 
                             Select Case row_no
@@ -564,7 +564,7 @@ Partial Public Class BoatRaceDataAccess
                                     pBoatRaceWebInfo.kekkaInfo.kekka7Kumiban2Ninkii = ""
                             End Select
 
-                        ElseIf zettsu.Trim() = "特払" Then
+                        ElseIf kumibanCell.Trim() = "特払" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka7Tokubarai = 1
 
                             Select Case row_no
@@ -580,17 +580,17 @@ Partial Public Class BoatRaceDataAccess
 
                         Else
 
-                            r_Henkan.Clear()
-                            r_Henkan.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
-                            r_Henkan.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
+                            reKumiban.Clear()
+                            reKumiban.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
+                            reKumiban.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
                             ' Unordered bets are recognised by the "=" separator span, so a 3連複
                             ' cell shown with "-" would not parse.
-                            r_Henkan.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>=</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>=</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban3>[1-6])</span>[\s\t]*?")
-                            r_Henkan.Append("</div>[\s\t]*?")
-                            r_Henkan.Append("</div>")
+                            reKumiban.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>=</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>=</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban3>[1-6])</span>[\s\t]*?")
+                            reKumiban.Append("</div>[\s\t]*?")
+                            reKumiban.Append("</div>")
 
-                            Dim reg_kumiban = New Regex(r_Henkan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                            Dim match_kumiban As Match = reg_kumiban.Match(zettsu)
+                            Dim reg_kumiban = New Regex(reKumiban.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                            Dim match_kumiban As Match = reg_kumiban.Match(kumibanCell)
 
                             If match_kumiban.Success Then
                                 ' Unordered bets join with "=". For example, boats 2, 4 and 6 give
@@ -620,14 +620,14 @@ Partial Public Class BoatRaceDataAccess
 
                 '２連単 払戻金
                 For row_no As Integer = 1 To 2
-                    zettsu = match_Kekka2.Groups("kekka3Kumiban" & row_no.ToString()).Value
-                    zettsu = zettsu.Replace("&nbsp;", "")
-                    If (zettsu.Trim() <> "") Then
+                    kumibanCell = match_Kekka2.Groups("kekka3Kumiban" & row_no.ToString()).Value
+                    kumibanCell = kumibanCell.Replace("&nbsp;", "")
+                    If (kumibanCell.Trim() <> "") Then
 
                         haraimodoshi = match_Kekka2.Groups("kekka3Kumiban" & row_no.ToString() & "Haraimodoshi").Value.Replace("&nbsp;", "").Replace("&yen;", "").Replace(",", "")
                         ninkii = match_Kekka2.Groups("kekka3Kumiban" & row_no.ToString() & "Ninkii").Value.Replace("&nbsp;", "")
 
-                        If zettsu.Trim() = "不成立" Then
+                        If kumibanCell.Trim() = "不成立" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka3Fuseiritsu = 1
 
                             Select Case row_no
@@ -641,7 +641,7 @@ Partial Public Class BoatRaceDataAccess
                                     pBoatRaceWebInfo.kekkaInfo.kekka3Kumiban2Ninkii = ""
                             End Select
 
-                        ElseIf zettsu.Trim() = "特払" Then
+                        ElseIf kumibanCell.Trim() = "特払" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka3Tokubarai = 1
 
                             Select Case row_no
@@ -657,16 +657,16 @@ Partial Public Class BoatRaceDataAccess
 
                         Else
 
-                            r_Henkan.Clear()
-                            r_Henkan.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
-                            r_Henkan.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
+                            reKumiban.Clear()
+                            reKumiban.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
+                            reKumiban.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
                             ' 2連単 expects exactly two boat spans joined by "-".
-                            r_Henkan.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>-</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>[\s\t]*?")
-                            r_Henkan.Append("</div>[\s\t]*?")
-                            r_Henkan.Append("</div>")
+                            reKumiban.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>-</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>[\s\t]*?")
+                            reKumiban.Append("</div>[\s\t]*?")
+                            reKumiban.Append("</div>")
 
-                            Dim reg_kumiban = New Regex(r_Henkan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                            Dim match_kumiban As Match = reg_kumiban.Match(zettsu)
+                            Dim reg_kumiban = New Regex(reKumiban.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                            Dim match_kumiban As Match = reg_kumiban.Match(kumibanCell)
 
                             If match_kumiban.Success Then
                                 kumiban = match_kumiban.Groups("teiban1").Value + "-" + match_kumiban.Groups("teiban2").Value
@@ -694,13 +694,13 @@ Partial Public Class BoatRaceDataAccess
 
                 '２連複 払戻金
                 For row_no As Integer = 1 To 2
-                    zettsu = match_Kekka2.Groups("kekka4Kumiban" & row_no.ToString()).Value
-                    zettsu = zettsu.Replace("&nbsp;", "")
-                    If (zettsu.Trim() <> "") Then
+                    kumibanCell = match_Kekka2.Groups("kekka4Kumiban" & row_no.ToString()).Value
+                    kumibanCell = kumibanCell.Replace("&nbsp;", "")
+                    If (kumibanCell.Trim() <> "") Then
                         haraimodoshi = match_Kekka2.Groups("kekka4Kumiban" & row_no.ToString() & "Haraimodoshi").Value.Replace("&nbsp;", "").Replace("&yen;", "").Replace(",", "")
                         ninkii = match_Kekka2.Groups("kekka4Kumiban" & row_no.ToString() & "Ninkii").Value.Replace("&nbsp;", "")
 
-                        If zettsu.Trim() = "不成立" Then
+                        If kumibanCell.Trim() = "不成立" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka4Fuseiritsu = 1
 
                             Select Case row_no
@@ -714,7 +714,7 @@ Partial Public Class BoatRaceDataAccess
                                     pBoatRaceWebInfo.kekkaInfo.kekka4Kumiban2Ninkii = ""
                             End Select
 
-                        ElseIf zettsu.Trim() = "特払" Then
+                        ElseIf kumibanCell.Trim() = "特払" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka4Tokubarai = 1
 
                             Select Case row_no
@@ -730,15 +730,15 @@ Partial Public Class BoatRaceDataAccess
 
                         Else
 
-                            r_Henkan.Clear()
-                            r_Henkan.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
-                            r_Henkan.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
-                            r_Henkan.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>=</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>[\s\t]*?")
-                            r_Henkan.Append("</div>[\s\t]*?")
-                            r_Henkan.Append("</div>")
+                            reKumiban.Clear()
+                            reKumiban.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
+                            reKumiban.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
+                            reKumiban.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>=</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>[\s\t]*?")
+                            reKumiban.Append("</div>[\s\t]*?")
+                            reKumiban.Append("</div>")
 
-                            Dim reg_kumiban = New Regex(r_Henkan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                            Dim match_kumiban As Match = reg_kumiban.Match(zettsu)
+                            Dim reg_kumiban = New Regex(reKumiban.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                            Dim match_kumiban As Match = reg_kumiban.Match(kumibanCell)
 
                             If match_kumiban.Success Then
                                 kumiban = match_kumiban.Groups("teiban1").Value + "=" + match_kumiban.Groups("teiban2").Value
@@ -767,13 +767,13 @@ Partial Public Class BoatRaceDataAccess
                 '拡連複 払戻金
 
                 For row_no As Integer = 1 To 5
-                    zettsu = match_Kekka2.Groups("kekka5Kumiban" & row_no.ToString()).Value
-                    zettsu = zettsu.Replace("&nbsp;", "")
-                    If (zettsu.Trim() <> "") Then
+                    kumibanCell = match_Kekka2.Groups("kekka5Kumiban" & row_no.ToString()).Value
+                    kumibanCell = kumibanCell.Replace("&nbsp;", "")
+                    If (kumibanCell.Trim() <> "") Then
                         haraimodoshi = match_Kekka2.Groups("kekka5Kumiban" & row_no.ToString() & "Haraimodoshi").Value.Replace("&nbsp;", "").Replace("&yen;", "").Replace(",", "")
                         ninkii = match_Kekka2.Groups("kekka5Kumiban" & row_no.ToString() & "Ninkii").Value.Replace("&nbsp;", "")
 
-                        If zettsu.Trim() = "不成立" Then
+                        If kumibanCell.Trim() = "不成立" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka5Fuseiritsu = 1
 
                             Select Case row_no
@@ -799,7 +799,7 @@ Partial Public Class BoatRaceDataAccess
                                     pBoatRaceWebInfo.kekkaInfo.kekka5Kumiban5Ninkii = ""
                             End Select
 
-                        ElseIf zettsu.Trim() = "特払" Then
+                        ElseIf kumibanCell.Trim() = "特払" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka5Tokubarai = 1
 
                             Select Case row_no
@@ -827,15 +827,15 @@ Partial Public Class BoatRaceDataAccess
 
                         Else
 
-                            r_Henkan.Clear()
-                            r_Henkan.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
-                            r_Henkan.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
-                            r_Henkan.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>=</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>[\s\t]*?")
-                            r_Henkan.Append("</div>[\s\t]*?")
-                            r_Henkan.Append("</div>")
+                            reKumiban.Clear()
+                            reKumiban.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
+                            reKumiban.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
+                            reKumiban.Append("<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban1>[1-6])</span>.*?<span class=\x22numberSet1_text\x22>=</span>.*?<span class=\x22numberSet1_number is-type[1-6]\x22>(?<teiban2>[1-6])</span>[\s\t]*?")
+                            reKumiban.Append("</div>[\s\t]*?")
+                            reKumiban.Append("</div>")
 
-                            Dim reg_kumiban = New Regex(r_Henkan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                            Dim match_kumiban As Match = reg_kumiban.Match(zettsu)
+                            Dim reg_kumiban = New Regex(reKumiban.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                            Dim match_kumiban As Match = reg_kumiban.Match(kumibanCell)
 
                             If match_kumiban.Success Then
                                 kumiban = match_kumiban.Groups("teiban1").Value + "=" + match_kumiban.Groups("teiban2").Value
@@ -876,14 +876,14 @@ Partial Public Class BoatRaceDataAccess
                 '単勝 払戻金
 
                 For row_no As Integer = 1 To 2
-                    zettsu = match_Kekka2.Groups("kekka1Kumiban" & row_no.ToString()).Value
-                    zettsu = zettsu.Replace("&nbsp;", "")
-                    If (zettsu.Trim() <> "") Then
+                    kumibanCell = match_Kekka2.Groups("kekka1Kumiban" & row_no.ToString()).Value
+                    kumibanCell = kumibanCell.Replace("&nbsp;", "")
+                    If (kumibanCell.Trim() <> "") Then
                         ' Win and place rows store only the combination and payout; no popularity
                         ' is read for them.
                         haraimodoshi = match_Kekka2.Groups("kekka1Kumiban" & row_no.ToString() & "Haraimodoshi").Value.Replace("&nbsp;", "").Replace("&yen;", "").Replace(",", "")
 
-                        If zettsu.Trim() = "不成立" Then
+                        If kumibanCell.Trim() = "不成立" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka1Fuseiritsu = 1
 
                             Select Case row_no
@@ -895,7 +895,7 @@ Partial Public Class BoatRaceDataAccess
                                     pBoatRaceWebInfo.kekkaInfo.kekka1Kumiban2Haraimodoshi = haraimodoshi
                             End Select
 
-                        ElseIf zettsu.Trim() = "特払" Then
+                        ElseIf kumibanCell.Trim() = "特払" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka1Tokubarai = 1
 
                             Select Case row_no
@@ -909,17 +909,17 @@ Partial Public Class BoatRaceDataAccess
 
                         Else
 
-                            r_Henkan.Clear()
-                            r_Henkan.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
-                            r_Henkan.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
+                            reKumiban.Clear()
+                            reKumiban.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
+                            reKumiban.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
                             ' The trailing .*? before > lets the number span carry extra
                             ' attributes, which the multi-boat patterns do not allow.
-                            r_Henkan.Append("<span class=\x22numberSet1_number is-type[1-6]\x22.*?>(?<teiban1>[1-6])</span>[\s\t]*?")
-                            r_Henkan.Append("</div>[\s\t]*?")
-                            r_Henkan.Append("</div>")
+                            reKumiban.Append("<span class=\x22numberSet1_number is-type[1-6]\x22.*?>(?<teiban1>[1-6])</span>[\s\t]*?")
+                            reKumiban.Append("</div>[\s\t]*?")
+                            reKumiban.Append("</div>")
 
-                            Dim reg_kumiban = New Regex(r_Henkan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                            Dim match_kumiban As Match = reg_kumiban.Match(zettsu)
+                            Dim reg_kumiban = New Regex(reKumiban.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                            Dim match_kumiban As Match = reg_kumiban.Match(kumibanCell)
 
                             If match_kumiban.Success Then
                                 kumiban = match_kumiban.Groups("teiban1").Value
@@ -946,12 +946,12 @@ Partial Public Class BoatRaceDataAccess
                 '複勝 払戻金
 
                 For row_no As Integer = 1 To 3
-                    zettsu = match_Kekka2.Groups("kekka2Kumiban" & row_no.ToString()).Value
-                    zettsu = zettsu.Replace("&nbsp;", "")
-                    If (zettsu.Trim() <> "") Then
+                    kumibanCell = match_Kekka2.Groups("kekka2Kumiban" & row_no.ToString()).Value
+                    kumibanCell = kumibanCell.Replace("&nbsp;", "")
+                    If (kumibanCell.Trim() <> "") Then
                         haraimodoshi = match_Kekka2.Groups("kekka2Kumiban" & row_no.ToString() & "Haraimodoshi").Value.Replace("&nbsp;", "").Replace("&yen;", "").Replace(",", "")
 
-                        If zettsu.Trim() = "不成立" Then
+                        If kumibanCell.Trim() = "不成立" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka2Fuseiritsu = 1
 
                             Select Case row_no
@@ -966,7 +966,7 @@ Partial Public Class BoatRaceDataAccess
                                     pBoatRaceWebInfo.kekkaInfo.kekka2Kumiban3Haraimodoshi = haraimodoshi
                             End Select
 
-                        ElseIf zettsu.Trim() = "特払" Then
+                        ElseIf kumibanCell.Trim() = "特払" Then
                             pBoatRaceWebInfo.kekkaInfo.kekka2Tokubarai = 1
 
                             Select Case row_no
@@ -983,15 +983,15 @@ Partial Public Class BoatRaceDataAccess
 
                         Else
 
-                            r_Henkan.Clear()
-                            r_Henkan.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
-                            r_Henkan.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
-                            r_Henkan.Append("<span class=\x22numberSet1_number is-type[1-6]\x22.*?>(?<teiban1>[1-6])</span>[\s\t]*?")
-                            r_Henkan.Append("</div>[\s\t]*?")
-                            r_Henkan.Append("</div>")
+                            reKumiban.Clear()
+                            reKumiban.Append("<div class=\x22numberSet1 is-small\x22>[\s\t]*?")
+                            reKumiban.Append("<div class=\x22numberSet1_row\x22>[\s\t]*?")
+                            reKumiban.Append("<span class=\x22numberSet1_number is-type[1-6]\x22.*?>(?<teiban1>[1-6])</span>[\s\t]*?")
+                            reKumiban.Append("</div>[\s\t]*?")
+                            reKumiban.Append("</div>")
 
-                            Dim reg_kumiban = New Regex(r_Henkan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                            Dim match_kumiban As Match = reg_kumiban.Match(zettsu)
+                            Dim reg_kumiban = New Regex(reKumiban.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                            Dim match_kumiban As Match = reg_kumiban.Match(kumibanCell)
 
                             If match_kumiban.Success Then
                                 kumiban = match_kumiban.Groups("teiban1").Value
@@ -1019,23 +1019,23 @@ Partial Public Class BoatRaceDataAccess
                 Next
 
                 ''返還
-                Dim rehankan As New StringBuilder()
+                Dim reHenkan As New StringBuilder()
                 ' The refund panel is matched on its own table class and header.
-                rehankan.Append("<table class=\x22is-w243 is-h168\x22>[\s\t]*?")
-                rehankan.Append("<thead>[\s\t]*?")
-                rehankan.Append("<tr class=\x22is-fs14\x22>[\s\t]*?")
-                rehankan.Append("<th>返還</th>[\s\t]*?")
-                rehankan.Append("</tr>[\s\t]*?")
-                rehankan.Append("</thead>[\s\t]*?")
-                rehankan.Append("<tbody>[\s\t]*?")
-                rehankan.Append("<tr>[\s\t]*?")
-                rehankan.Append("<td>(?<henkan>.*?)[\s\t]*?")
-                rehankan.Append("</td>[\s\t]*?")
-                rehankan.Append("</tr>[\s\t]*?")
-                rehankan.Append("</tbody>[\s\t]*?")
-                rehankan.Append("</table>")
+                reHenkan.Append("<table class=\x22is-w243 is-h168\x22>[\s\t]*?")
+                reHenkan.Append("<thead>[\s\t]*?")
+                reHenkan.Append("<tr class=\x22is-fs14\x22>[\s\t]*?")
+                reHenkan.Append("<th>返還</th>[\s\t]*?")
+                reHenkan.Append("</tr>[\s\t]*?")
+                reHenkan.Append("</thead>[\s\t]*?")
+                reHenkan.Append("<tbody>[\s\t]*?")
+                reHenkan.Append("<tr>[\s\t]*?")
+                reHenkan.Append("<td>(?<henkan>.*?)[\s\t]*?")
+                reHenkan.Append("</td>[\s\t]*?")
+                reHenkan.Append("</tr>[\s\t]*?")
+                reHenkan.Append("</tbody>[\s\t]*?")
+                reHenkan.Append("</table>")
 
-                Dim regHenkan = New Regex(rehankan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                Dim regHenkan = New Regex(reHenkan.ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
                 Dim matchHenkan As Match = regHenkan.Match(pHtmlText)
 
                 If matchHenkan.Success Then
@@ -1179,30 +1179,29 @@ Partial Public Class BoatRaceDataAccess
                         Dim direction As Integer = CInt(moji_direction)
                         Dim windDirection As Integer = CInt(moji_winddirection)
                         Dim offset As Integer
-                        Dim kazamuki2 As Integer
+                        Dim kazamuki1Index As Integer
 
                         ' The wind index is rotated by the page's direction index so that
-                        ' kazamuki2 below becomes a compass point, with offset = 17 - direction.
-                        ' For example, direction 9 and windDirection 3 give offset 8 and kazamuki2
-                        ' 11, which maps to 北東 below.
+                        ' kazamuki1Index below becomes a compass point, with offset =
+                        ' 17 - direction. For example, direction 9 and windDirection 3 give
+                        ' offset 8 and kazamuki1Index 11, which maps to 北東 below.
                         offset = 17 - direction
-                        ' When offset equals PAGE_ODDS_TF, the wind index is used without
-                        ' rotation.
-                        If offset = PAGE_ODDS_TF Then
-                            kazamuki2 = windDirection
+                        ' When offset equals 16, the wind index is used without rotation.
+                        If offset = 16 Then
+                            kazamuki1Index = windDirection
                         Else
-                            kazamuki2 = windDirection + offset
-                            ' Only sums of 17 or more are wrapped back, by subtracting
-                            ' PAGE_ODDS_TF. A result outside 1 to 16 matches no case below, and
-                            ' kazamuki1 keeps the value it had on entry.
-                            If kazamuki2 >= 17 Then
-                                kazamuki2 -= PAGE_ODDS_TF
+                            kazamuki1Index = windDirection + offset
+                            ' Only sums of 17 or more are wrapped back, by subtracting 16. A
+                            ' result outside 1 to 16 matches no case below, and kazamuki1 keeps
+                            ' the value it had on entry.
+                            If kazamuki1Index >= 17 Then
+                                kazamuki1Index -= 16
                             End If
                         End If
 
                         ' The sixteen compass points run clockwise from 南 at index 1, each 360 /
                         ' 16 = 22.5 degrees apart: 5 is 西, 9 is 北, 13 is 東.
-                        Select Case kazamuki2
+                        Select Case kazamuki1Index
                             Case 1
                                 pBoatRaceWebInfo.kekkaInfo.kazamuki1 = "南"
                             Case 2
@@ -1237,9 +1236,9 @@ Partial Public Class BoatRaceDataAccess
                                 pBoatRaceWebInfo.kekkaInfo.kazamuki1 = "南南東"
                         End Select
 
-                        ' This classification reads the unrotated windDirection, not kazamuki2, so
-                        ' it does not depend on direction. For example, windDirection 5 is always
-                        ' 追い風. Index 17 means no wind.
+                        ' This classification reads the unrotated windDirection, not
+                        ' kazamuki1Index, so it does not depend on direction. For example,
+                        ' windDirection 5 is always 追い風. Index 17 means no wind.
                         Select Case windDirection
                             Case 17
                                 ' This case runs after the compass name was set, so it must stay

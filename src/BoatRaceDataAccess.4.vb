@@ -593,7 +593,7 @@ Partial Public Class BoatRaceDataAccess
         ' 1 to UBound are keyed and sorted; index 0 is never read. Sort kinds outside 1-15 and
         ' 29-62 come back unsorted.
         Dim wShussoHyo() As ShussoHyoStruct
-        Dim mTempTeiban() As ShussoHyoStruct
+        Dim wTempShussoHyo() As ShussoHyoStruct
         Dim Loopcnt As Integer
 
         '展示Sort用
@@ -603,7 +603,7 @@ Partial Public Class BoatRaceDataAccess
         ' with the caller.
         Try
             ' Scratch buffer for the merge sort, the same size as the copy.
-            ReDim mTempTeiban(UBound(wShussoHyo))
+            ReDim wTempShussoHyo(UBound(wShussoHyo))
             '展示スタートのソート用文字変換
             If pSortKbn = 31 Then
                 ' tenjiShinnyu is trimmed on every boat, so it must not be Nothing for entries 1
@@ -655,7 +655,7 @@ Partial Public Class BoatRaceDataAccess
                 Case 1 To 15, 29 To 62
                     ' The result is read back from wShussoHyo, so the sort must leave its output
                     ' there, within the range 1 to UBound.
-                    ShussohyoMergeSort(pSortKbn, wShussoHyo, mTempTeiban, 1, UBound(wShussoHyo))
+                    ShussohyoMergeSort(pSortKbn, wShussoHyo, wTempShussoHyo, 1, UBound(wShussoHyo))
             End Select
 
         Catch ex As OperationCanceledException

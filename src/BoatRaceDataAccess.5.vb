@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net
 Imports AngleSharp
-Imports ExtractLzh
 Imports System.Net.Http
 Imports System.Threading
 Imports System.Web.HttpUtility
@@ -66,7 +65,7 @@ Partial Public Class BoatRaceDataAccess
             ' FileShare.None on the lock file means a second concurrent swap for the same path
             ' throws here. The outer Catch then removes that caller's temp file, and the other
             ' caller's file is kept.
-            Using x As New FileStream(lockPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+            Using lockStream As New FileStream(lockPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
                 ' 既存のファイルがあれば削除して置き換える
                 If File.Exists(savePath) Then File.Delete(savePath)
                 ' 移動をすることで置き換える

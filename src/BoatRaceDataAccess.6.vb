@@ -7,7 +7,7 @@ Partial Public Class BoatRaceDataAccess
 	Implements IDisposable
 
 	Public Async Function GetFantechoAsync(ByVal pKikan As String, Optional ByVal pProgress As IProgress(Of Kcommon.ProgressInfo) = Nothing) As Task(Of FantechoStruct())
-		Dim fantechostruct As FantechoStruct() = Array.Empty(Of FantechoStruct)()
+		Dim fantecho As FantechoStruct() = Array.Empty(Of FantechoStruct)()
 		Dim strFolder As String = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData
 		Dim strTempFile As String = Path.Combine(strFolder, String.Format("fan{0}.lzh", pKikan))
 		Dim strTextFile As String = Path.Combine(strFolder, String.Format("fan{0}.txt", pKikan))
@@ -15,7 +15,7 @@ Partial Public Class BoatRaceDataAccess
 		Try
 			' Placeholder season: return empty before any download or progress report.
 			If pKikan = "0000" Then
-				Return fantechostruct
+				Return fantecho
 			End If
 			If pProgress Is Nothing Then
 			Else
@@ -30,9 +30,9 @@ Partial Public Class BoatRaceDataAccess
 					pProgress.Report(New Kcommon.ProgressInfo("選手期別成績データが取得できませんでした"))
 				End If
 				Await Task.Delay(50)
-				Return fantechostruct
+				Return fantecho
 			End If
-			fantechostruct = Await Task.Run(Function()
+			fantecho = Await Task.Run(Function()
 												Return FantechoProc(pKikan, strTextFile)
 											End Function)
 			If pProgress Is Nothing Then
@@ -50,7 +50,7 @@ Partial Public Class BoatRaceDataAccess
 				Throw
 			End If
 		End Try
-		Return fantechostruct
+		Return fantecho
 	End Function
 
 End Class

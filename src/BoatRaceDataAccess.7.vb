@@ -17,8 +17,8 @@ Partial Public Class BoatRaceDataAccess
 
         Try
             '作業用ディレクトリ取得
-            Dim pWORK_DIR As String
-            pWORK_DIR = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData
+            Dim workDir As String
+            workDir = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData
 
             '番組表が入ったLZHファイルのURL作成 (日付:yyyymmdd）
             Dim dtKaisaibi As Date = CDate(Mid(pKaisaibi, 1, 4) & "/" & Mid(pKaisaibi, 5, 2) & "/" & Mid(pKaisaibi, 7, 2))
@@ -27,13 +27,13 @@ Partial Public Class BoatRaceDataAccess
             Dim Mm As String = Format(dtKaisaibi, "MM")
             Dim Dd As String = Format(dtKaisaibi, "dd")
 
-            Dim kaishibiDataUrl As String
+            Dim bangumiHyoUrl As String
             ' The folder is yyyyMM and the file is "b" plus yyMMdd. pKaisaibi must be yyyymmdd or
             ' CDate throws.
-            kaishibiDataUrl = "https://www1.mbrace.or.jp/od2/B/" & kaisaiNen & Mm & "/" & "b" & Mid(kaisaiNen, 3, 2) & Mm & Dd & ".lzh"
+            bangumiHyoUrl = "https://www1.mbrace.or.jp/od2/B/" & kaisaiNen & Mm & "/" & "b" & Mid(kaisaiNen, 3, 2) & Mm & Dd & ".lzh"
 
             '番組表LZHのダウンロード先フルパス
-            Dim htmlZipFile As String = pWORK_DIR & "\b" & Mid(kaisaiNen, 3, 2) & Mm & Dd & ".lzh"
+            Dim lzhFilePath As String = workDir & "\b" & Mid(kaisaiNen, 3, 2) & Mm & Dd & ".lzh"
 
             ' The yield after each progress report lets the form repaint before the next step
             ' runs.
@@ -43,10 +43,10 @@ Partial Public Class BoatRaceDataAccess
             Await Task.Delay(50)
 
             '番組表のダウンロード
-            Await DownloadFileAsync(kaishibiDataUrl, htmlZipFile)
+            Await DownloadFileAsync(bangumiHyoUrl, lzhFilePath)
 
             ''ダウンロード出来ていればファイルが存在する
-            If Not My.Computer.FileSystem.FileExists(htmlZipFile) Then
+            If Not My.Computer.FileSystem.FileExists(lzhFilePath) Then
                 ' Clears the progress text before the message box is shown.
                 pProgress?.Report(New Kcommon.ProgressInfo(New String() {"", ""}))
 
@@ -67,13 +67,13 @@ Partial Public Class BoatRaceDataAccess
             '画面更新
             Await Task.Delay(50)
 
-            unlha.LhaExtractArchive(htmlZipFile, pWORK_DIR)
+            unlha.LhaExtractArchive(lzhFilePath, workDir)
 
             '解凍して展開されたファイルのフルパス
             Dim hyoFilePath As String
             ' The extracted text file uses an upper-case "B" and ".TXT". A different name inside
             ' the archive ends here with the error box.
-            hyoFilePath = pWORK_DIR & "\B" & Mid(kaisaiNen, 3, 2) & Mm & Dd & ".TXT"
+            hyoFilePath = workDir & "\B" & Mid(kaisaiNen, 3, 2) & Mm & Dd & ".TXT"
 
             '解凍後、中身のテキストファイル
             If Not My.Computer.FileSystem.FileExists(hyoFilePath) Then
@@ -122,7 +122,6 @@ Partial Public Class BoatRaceDataAccess
                                 ".*?－内容については主催者発行のものと照合して下さい－"
 
             Dim matDetail As Match
-            Dim Kaijyo As String
 
             If matDate.Success Then
 
@@ -143,8 +142,7 @@ Partial Public Class BoatRaceDataAccess
                     zenkaijyoCount += 1
 
                     '会場コード
-                    Kaijyo = matJyo.Groups.Item("kaijyoNo").Value
-                    hyoData(zenkaijyoCount).kaijyoNo = Kaijyo
+                    hyoData(zenkaijyoCount).kaijyoNo = matJyo.Groups.Item("kaijyoNo").Value
 
                     '会場データ(第○日　○○日目）設定
                     hyoData(zenkaijyoCount).Initialize()
@@ -242,13 +240,13 @@ Partial Public Class BoatRaceDataAccess
 
 
                                 '締切時間byte
-                                Dim aaa() As Byte = System.Text.Encoding.GetEncoding("shift-jis").GetBytes(matDetail.Groups.Item("deadLine").Value)
-                                ' Bytes 1 to 4 and 7 to 4 are joined after narrowing. Bytes 5 and
+                                Dim deadLineByte() As Byte = System.Text.Encoding.GetEncoding("shift-jis").GetBytes(matDetail.Groups.Item("deadLine").Value)
+                                ' Bytes 1 to 4 and 7 to 10 are joined after narrowing. Bytes 5 and
                                 ' 6 are dropped.
-                                Dim unyobi As String = TypeChangeCom.byte2str(aaa, 1, 4)
-                                Dim time As String = TypeChangeCom.byte2str(aaa, 7, 4)
+                                Dim shimekiriHour As String = TypeChangeCom.byte2str(deadLineByte, 1, 4)
+                                Dim shimekiriMinute As String = TypeChangeCom.byte2str(deadLineByte, 7, 4)
                                 '締切時間
-                                denwaShimekiri = StrConv(unyobi, vbNarrow) & StrConv(time, vbNarrow)
+                                denwaShimekiri = StrConv(shimekiriHour, vbNarrow) & StrConv(shimekiriMinute, vbNarrow)
 
                                 hyoData(zenkaijyoCount).raceInfo(matDetailCount).raceNo = raceNo
                                 hyoData(zenkaijyoCount).raceInfo(matDetailCount).raceName = raceNameStr
@@ -330,7 +328,7 @@ Partial Public Class BoatRaceDataAccess
             My.Computer.FileSystem.DeleteFile(hyoFilePath)
 
             'ダウンロードしたlzh
-            My.Computer.FileSystem.DeleteFile(htmlZipFile)
+            My.Computer.FileSystem.DeleteFile(lzhFilePath)
 
         Catch ex As OperationCanceledException
             ' Cancellation is passed on unchanged so the caller sees it as cancelled.

@@ -29,9 +29,9 @@ Partial Public Class BoatRaceDataAccess
 
         ' Index 0 holds the grade code and indexes 1 to 12 hold deadline cells. Any slot not
         ' filled stays "".
-        Dim weight(12) As String
+        Dim deadLines(12) As String
         For CNT As Integer = 0 To 12
-            weight(CNT) = ""
+            deadLines(CNT) = ""
         Next
 
         Dim url As String = $"https://www.boatrace.jp/owpc/pc/race/racelist?rno=1&jcd={pKaijyoNo}&hd={pKaisaibi}"
@@ -53,19 +53,19 @@ Partial Public Class BoatRaceDataAccess
                 ' クラス名によって条件分岐
                 If className.Contains("ippan") Then
                     ' 一般戦
-                    weight(0) = "0"
+                    deadLines(0) = "0"
                 ElseIf className.Contains("SG") Then
                     ' SG
-                    weight(0) = "1"
+                    deadLines(0) = "1"
                 ElseIf className.Contains("G1") Then
                     ' G1（グレード１）
-                    weight(0) = "2"
+                    deadLines(0) = "2"
                 ElseIf className.Contains("G2") Then
                     ' G2（グレード2）
-                    weight(0) = "3"
+                    deadLines(0) = "3"
                 ElseIf className.Contains("G3") Then
                     ' G3（グレード3）
-                    weight(0) = "4"
+                    deadLines(0) = "4"
                 End If
             End If
 
@@ -100,7 +100,7 @@ Partial Public Class BoatRaceDataAccess
                     Dim text As String = tds(cnt).TextContent
                     If String.IsNullOrWhiteSpace(text) Then
                         ' 要素がない場合
-                        weight(cnt) = ""
+                        deadLines(cnt) = ""
                     Else
                         ' 要素がある場合の処理
                         ' 例: 締切予定時刻をそのまま使用
@@ -109,9 +109,9 @@ Partial Public Class BoatRaceDataAccess
                         If sanitizedText.Length = 4 AndAlso IsNumeric(sanitizedText) Then
                             ' Example: " 15:17 " becomes "1517". Text such as "--:--" becomes
                             ' "----", fails IsNumeric and is stored as "".
-                            weight(cnt) = sanitizedText
+                            deadLines(cnt) = sanitizedText
                         Else
-                            weight(cnt) = ""
+                            deadLines(cnt) = ""
                         End If
                     End If
                 Next
@@ -132,7 +132,7 @@ Partial Public Class BoatRaceDataAccess
 
         ' After a swallowed timeout or HTTP error, the array is returned as filled so far, so all
         ' entries are "" if the page never arrived.
-        Return weight
+        Return deadLines
 
     End Function
 
@@ -250,17 +250,17 @@ Partial Public Class BoatRaceDataAccess
         Try
             ' CInt turns "01" into "rno=1". Non-numeric input throws InvalidCastException, which
             ' the general Catch rethrows.
-            Dim salt = $"rno={CInt(pRaceNo).ToString()}&jcd={pKaijyoNo}&hd={pKaisaibi}"
+            Dim query = $"rno={CInt(pRaceNo).ToString()}&jcd={pKaijyoNo}&hd={pKaisaibi}"
             Dim urls = New String() {
-        $"https://www.boatrace.jp/owpc/pc/race/racelist?{salt}",
-        $"https://www.boatrace.jp/owpc/pc/race/beforeinfo?{salt}",
-        $"https://www.boatrace.jp/owpc/pc/race/pcexpect?{salt}",
-        $"https://www.boatrace.jp/owpc/pc/race/raceresult?{salt}",
-        $"https://www.boatrace.jp/owpc/pc/race/oddstf?{salt}",
-        $"https://www.boatrace.jp/owpc/pc/race/odds2tf?{salt}",
-        $"https://www.boatrace.jp/owpc/pc/race/oddsk?{salt}",
-        $"https://www.boatrace.jp/owpc/pc/race/odds3t?{salt}",
-        $"https://www.boatrace.jp/owpc/pc/race/odds3f?{salt}"
+        $"https://www.boatrace.jp/owpc/pc/race/racelist?{query}",
+        $"https://www.boatrace.jp/owpc/pc/race/beforeinfo?{query}",
+        $"https://www.boatrace.jp/owpc/pc/race/pcexpect?{query}",
+        $"https://www.boatrace.jp/owpc/pc/race/raceresult?{query}",
+        $"https://www.boatrace.jp/owpc/pc/race/oddstf?{query}",
+        $"https://www.boatrace.jp/owpc/pc/race/odds2tf?{query}",
+        $"https://www.boatrace.jp/owpc/pc/race/oddsk?{query}",
+        $"https://www.boatrace.jp/owpc/pc/race/odds3t?{query}",
+        $"https://www.boatrace.jp/owpc/pc/race/odds3f?{query}"
     }
 
             ' Must stay index-aligned with urls. Each code is a bit tested against pPages and ORed
@@ -309,7 +309,7 @@ Partial Public Class BoatRaceDataAccess
             parseTasks.Add(Task.Run(Sub() AnalyzeShussohyoHTML(htmlArr(0), boatRaceWebInfo)))
             parseTasks.Add(Task.Run(Sub() AnalyzeChokuzen1HTML(htmlArr(1), boatRaceWebInfo)))
             parseTasks.Add(Task.Run(Sub() AnalyzeComputerizedPredictionHTML(htmlArr(2), boatRaceWebInfo)))
-            parseTasks.Add(Task.Run(Sub() AnalyeKekkaHTML(htmlArr(3), boatRaceWebInfo)))
+            parseTasks.Add(Task.Run(Sub() AnalyzeKekkaHTML(htmlArr(3), boatRaceWebInfo)))
             parseTasks.Add(Task.Run(Sub() AnalyzeOdds1HTML(htmlArr(4), boatRaceWebInfo)))
             parseTasks.Add(Task.Run(Sub() AnalyzeOdds2HTML(htmlArr(4), boatRaceWebInfo)))
             parseTasks.Add(Task.Run(Sub() AnalyzeOdds3HTML(htmlArr(5), boatRaceWebInfo)))

@@ -58,14 +58,14 @@ Partial Class BoatRaceDataAccess
                 ' Rows whose first cell is not a number, such as headers, are skipped. The number
                 ' is the boat's frame and is used directly as the index into shussohyoInfo.
                 If Not IsNumeric(cellText) Then Continue For
-                Dim iRaceno = CInt(cellText)
+                Dim iTeiban = CInt(cellText)
 
                 Dim tds = rows(0).QuerySelectorAll("td")
 
                 '展示関連
-                pBoatRaceWebInfo.shussohyoInfo(iRaceno).tenjiTime = tds.ElementAtOrDefault(4)?.TextContent?.Replace("&nbsp;", "")?.Trim()
-                pBoatRaceWebInfo.shussohyoInfo(iRaceno).tilt = tds.ElementAtOrDefault(5)?.TextContent?.Replace("&nbsp;", "")?.Trim()
-                pBoatRaceWebInfo.shussohyoInfo(iRaceno).propeller = tds.ElementAtOrDefault(6)?.TextContent?.Replace("&nbsp;", "")?.Trim()
+                pBoatRaceWebInfo.shussohyoInfo(iTeiban).tenjiTime = tds.ElementAtOrDefault(4)?.TextContent?.Replace("&nbsp;", "")?.Trim()
+                pBoatRaceWebInfo.shussohyoInfo(iTeiban).tilt = tds.ElementAtOrDefault(5)?.TextContent?.Replace("&nbsp;", "")?.Trim()
+                pBoatRaceWebInfo.shussohyoInfo(iTeiban).propeller = tds.ElementAtOrDefault(6)?.TextContent?.Replace("&nbsp;", "")?.Trim()
 
                 'チルト・プロペラの下の調整重量
                 If rows.Length >= 3 Then
@@ -73,7 +73,7 @@ Partial Class BoatRaceDataAccess
                     ' block. Blocks with fewer rows keep the previous value.
                     Dim tdChoseiJyuryo = rows(2).QuerySelector("td[rowspan='2']") ' 次の行にマージされている
                     If tdChoseiJyuryo IsNot Nothing Then
-                        pBoatRaceWebInfo.shussohyoInfo(iRaceno).choseiJyuryo = TypeChangeCom.str2Dec(tdChoseiJyuryo.TextContent.Replace("&nbsp;", "").Trim())
+                        pBoatRaceWebInfo.shussohyoInfo(iTeiban).choseiJyuryo = TypeChangeCom.str2Dec(tdChoseiJyuryo.TextContent.Replace("&nbsp;", "").Trim())
                     End If
                 End If
 
@@ -81,27 +81,27 @@ Partial Class BoatRaceDataAccess
                 For Each li In table.QuerySelectorAll("ul li span")
                     ' Part changes are appended with "、" to whatever the field already holds, so
                     ' parsing the same record twice repeats them.
-                    If pBoatRaceWebInfo.shussohyoInfo(iRaceno).buhinkokan <> "" Then pBoatRaceWebInfo.shussohyoInfo(iRaceno).buhinkokan += "、"
-                    pBoatRaceWebInfo.shussohyoInfo(iRaceno).buhinkokan += li.TextContent.Trim()
+                    If pBoatRaceWebInfo.shussohyoInfo(iTeiban).buhinkokan <> "" Then pBoatRaceWebInfo.shussohyoInfo(iTeiban).buhinkokan += "、"
+                    pBoatRaceWebInfo.shussohyoInfo(iTeiban).buhinkokan += li.TextContent.Trim()
                 Next
             Next
 
             '■進入解析
             Dim tenjiCount = 0
             Dim existShinnyu As Boolean = False
-            For Each selector As IElement In Doc.QuerySelectorAll("div.table1_boatImage1")
+            For Each boatImage As IElement In Doc.QuerySelectorAll("div.table1_boatImage1")
                 ' The count rises for every boat image in page order, even one without a numeric
                 ' frame. The entry order is therefore the image's position on the page.
                 tenjiCount += 1
                 existShinnyu = True
-                Dim strRaceno = selector.QuerySelector("span.table1_boatImage1Number")?.TextContent?.Trim()
-                Dim strTenjiTime = selector.QuerySelector("span.table1_boatImage1Time")?.TextContent?.Trim()
+                Dim strTeiban = boatImage.QuerySelector("span.table1_boatImage1Number")?.TextContent?.Trim()
+                Dim strTenjiTime = boatImage.QuerySelector("span.table1_boatImage1Time")?.TextContent?.Trim()
 
                 '画像で判別している枠番をそのまま登録
-                If (IsNumeric(strRaceno)) Then
-                    Dim iRaceno = CInt(strRaceno)
-                    pBoatRaceWebInfo.shussohyoInfo(iRaceno).tenjiShinnyu = tenjiCount.ToString()
-                    pBoatRaceWebInfo.shussohyoInfo(iRaceno).tenjiStart = strTenjiTime
+                If (IsNumeric(strTeiban)) Then
+                    Dim iTeiban = CInt(strTeiban)
+                    pBoatRaceWebInfo.shussohyoInfo(iTeiban).tenjiShinnyu = tenjiCount.ToString()
+                    pBoatRaceWebInfo.shussohyoInfo(iTeiban).tenjiStart = strTenjiTime
 
                 End If
             Next
@@ -155,7 +155,7 @@ Partial Class BoatRaceDataAccess
                     ' in 1..16. For example, gAngle 10 and gWind 13 give rel 7, so ((13 + 7 - 1)
                     ' Mod 16) + 1 = 4, which is 西南西. rel = 16 returns gWind unchanged, so gWind 17
                     ' passes through as 17.
-                    Dim gAngleCorrected As Integer = If(rel = PAGE_ODDS_TF, gWind, ((gWind + rel - 1) Mod PAGE_ODDS_TF) + 1)
+                    Dim gAngleCorrected As Integer = If(rel = 16, gWind, ((gWind + rel - 1) Mod 16) + 1)
 
                     ' 風向名称を取得
                     Select Case gAngleCorrected
@@ -271,14 +271,14 @@ Partial Class BoatRaceDataAccess
             Dim sb As New StringBuilder("")
             '出力に必要なところをググっといってきたら、残りのデータは捨てる仕様
             If targetArea IsNot Nothing Then
-                Dim sarr2() As Integer = {0, 1, 2, 3, 4, 5} '単勝オッズは一号艇から
+                Dim dataMap() As Integer = {0, 1, 2, 3, 4, 5} '単勝オッズは一号艇から
 
                 Dim odds = targetArea.QuerySelectorAll("table tbody td.oddsPoint")
-                For i As Integer = 0 To sarr2.Length - 1
+                For i As Integer = 0 To dataMap.Length - 1
                     ' An index past the cells found adds nothing. A short table gives a shorter
                     ' string, not padded slots.
-                    If sarr2(i) < odds.Length Then
-                        Dim oddsStr = odds(sarr2(i)).TextContent.Trim()
+                    If dataMap(i) < odds.Length Then
+                        Dim oddsStr = odds(dataMap(i)).TextContent.Trim()
                         '下１ケタになるからそう設定
                         Dim oddsparts = Split(oddsStr, "-")
                         If IsNumeric(oddsparts(0)) Then
@@ -371,12 +371,12 @@ Partial Class BoatRaceDataAccess
             Dim sb As New StringBuilder("")
             '出力に必要なところをググっといってきたら、残りのデータは捨てる仕様
             If targetArea IsNot Nothing Then
-                Dim sarr2() As Integer = {0, 1, 2, 3, 4, 5} '複勝オッズは一号艇から
+                Dim dataMap() As Integer = {0, 1, 2, 3, 4, 5} '複勝オッズは一号艇から
 
                 Dim odds = targetArea.QuerySelectorAll("table tbody td.oddsPoint")
-                For i As Integer = 0 To sarr2.Length - 1
-                    If sarr2(i) < odds.Length Then
-                        Dim oddsStr = odds(sarr2(i)).TextContent.Trim()
+                For i As Integer = 0 To dataMap.Length - 1
+                    If dataMap(i) < odds.Length Then
+                        Dim oddsStr = odds(dataMap(i)).TextContent.Trim()
                         '下１ケタになるからそう設定
                         Dim oddsparts = Split(oddsStr, "-")
                         If IsNumeric(oddsparts(0)) Then
@@ -464,7 +464,7 @@ Partial Class BoatRaceDataAccess
             If targetArea IsNot Nothing Then
 
                 '画面上は縦に並んでいる組合せを、出力順（横の並び）に並べ替えて取り出す
-                Dim sarr2() As Integer = {0, 6, 12, 18, 24,
+                Dim dataMap() As Integer = {0, 6, 12, 18, 24,
                                           1, 7, 13, 19, 25,
                                           2, 8, 14, 20, 26,
                                           3, 9, 15, 21, 27,
@@ -475,9 +475,9 @@ Partial Class BoatRaceDataAccess
                 ' takes each column's five cells together: column 0 is 0, 6, 12, 18, 24, then
                 ' column 1, and so on, for 30 combinations.
                 Dim odds = targetArea.QuerySelectorAll("table tbody td.oddsPoint")
-                For i As Integer = 0 To sarr2.Length - 1
-                    If sarr2(i) < odds.Length Then
-                        Dim oddsStr = odds(sarr2(i)).TextContent.Trim()
+                For i As Integer = 0 To dataMap.Length - 1
+                    If dataMap(i) < odds.Length Then
+                        Dim oddsStr = odds(dataMap(i)).TextContent.Trim()
                         '下１ケタになるからそう設定
                         If IsNumeric(oddsStr) Then
                             Dim dOdds = CDec(oddsStr)
